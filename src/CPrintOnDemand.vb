@@ -442,9 +442,7 @@ L0:
             End If
 
             'Now set the menu options
-            If buttonTooltip = String.Empty Then
-                buttonTooltip = GetButtonTitleByInspector(inspector)
-            End If
+            buttonTooltip = GetButtonTitleByInspector(inspector)
 
             ' Menu entries are added whether or not a hotkey is enabled; theHotkey is empty until
             ' a hotkey setting has been read.
@@ -771,7 +769,7 @@ L0:
     ''' matching button.
     ''' </summary>
     Private Function YSMenuAction(ByRef menuId As Integer, ByRef CancelDefault As Boolean) As Integer Implements IModuleAPI.YSMenuAction
-        YSMenuAction = IModuleAPI_YSButtonAction(menuId, CancelDefault)
+        YSMenuAction = YSButtonAction(menuId, CancelDefault)
 
     End Function
 #End Region
@@ -852,7 +850,7 @@ L0:
         If actionId > 0 Then
             ' myButtonAction only fills the ByRef cancel parameter; its value is not read
             ' afterwards.
-            Call IModuleAPI_YSButtonAction(actionId, myButtonAction)
+            Call YSButtonAction(actionId, myButtonAction)
         End If
 
         Exit Function
@@ -1029,13 +1027,14 @@ L0:
     End Sub
 
     ''' <summary>
-    ''' A missing TempPath value is taken as the first run and triggers writing all defaults. If
-    ''' TempPath exists, nothing is written, even when other values are missing. Hotkeys default to
+    ''' A missing PrintStyle value (the first one written here; YSStartup always writes TempPath) is
+    ''' taken as the first run and triggers writing all defaults. If PrintStyle exists, nothing is
+    ''' written, even when other values are missing. Hotkeys default to
     ''' off and buttons to on. Each keystroke value is stored beside its display text: F8 for email,
     ''' F9 for attachments, F7 for both, matching the defaults read elsewhere.
     ''' </summary>
     Private Sub EnsureSettings()
-        Dim currentTempPath As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "TempPath", "Not Found")
+        Dim currentTempPath As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintStyle", "Not Found")
         If currentTempPath = "Not Found" Then
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintStyle", "BuiltIn")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "ClipToAndCC", "0")

@@ -1245,6 +1245,75 @@ ErrHandler:
 
     End Function
 
+    'Input: filename at the setting.  Prints the file through Word, the mail (isTheMail) with its own page settings.
+    Public Function PrintDOC(ByVal strPath As String, ByVal isTheMail As Boolean, ByVal mailboxOwnerName As String) As Boolean
+        Dim myDocs As Microsoft.Office.Interop.Word.Documents
+        Dim myWordDoc As Microsoft.Office.Interop.Word.Document
+        Dim mycPrinterSettings As CPrinterSettings
+        Dim myPageSettings As PageSettings
+        Dim mydrawPrintersettings As PrinterSettings
+
+        Dim result As Boolean = False
+        Dim lineNumber As Integer
+        On Error GoTo ErrHandler
+        WriteToLog("PrintDOC", "Preparing to print " & strPath)
+
+        lineNumber = 2
+        If Not OpenWord() Then
+            Return result
+        End If
+
+        lineNumber = 4
+        myDocs = m_myWordApp.Documents
+        myWordDoc = myDocs.Open(strPath, False, True, False, , , , , , , , False)
+
+        If Not myWordDoc Is Nothing Then
+            lineNumber = 6
+            PrependAccountName(mailboxOwnerName, myWordDoc)
+
+            lineNumber = 8
+            mycPrinterSettings = New CPrinterSettings()
+            myPageSettings = mycPrinterSettings.FetchPageSettings(isTheMail)
+            If Not myPageSettings Is Nothing Then
+                ChangeMargins(myWordDoc, myPageSettings)
+            End If
+
+            lineNumber = 10
+            AddBasicPageNumbers(myWordDoc)
+
+            lineNumber = 12
+            mydrawPrintersettings = mycPrinterSettings.FetchPrinterSettings(isTheMail)
+            mycPrinterSettings = Nothing
+            If mydrawPrintersettings.PrintRange = PrintRange.SomePages Then
+                myWordDoc.PrintOut(Background:=False, Range:=Microsoft.Office.Interop.Word.WdPrintOutRange.wdPrintFromTo,
+                                   From:=CStr(mydrawPrintersettings.FromPage), To:=CStr(mydrawPrintersettings.ToPage),
+                                   Copies:=mydrawPrintersettings.Copies, Collate:=mydrawPrintersettings.Collate)
+            Else
+                myWordDoc.PrintOut(Background:=False, Range:=Microsoft.Office.Interop.Word.WdPrintOutRange.wdPrintAllDocument,
+                                   Copies:=mydrawPrintersettings.Copies, Collate:=mydrawPrintersettings.Collate)
+            End If
+            result = True
+            WriteToLog("PrintDOC", "Successfully submitted Word print job")
+
+            lineNumber = 14
+            myWordDoc.Saved = True
+            myWordDoc.Close(False)
+            Call YSUtil_DestroyComObject(myWordDoc)
+            myWordDoc = Nothing
+        End If
+        myDocs = Nothing
+
+        lineNumber = 16
+        CloseWord()
+
+        Return result
+        Exit Function
+
+ErrHandler:
+        Call YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.PrintDOC")
+        Return result
+    End Function
+
     'Input: filename at the setting.
     Public Function PrintXLS(ByVal strPath As String) As Boolean
         Dim mySreadsheetApplication As Microsoft.Office.Interop.Excel.Application
@@ -1365,7 +1434,7 @@ ErrHandler:
 
             If Not m_myWordApp Is Nothing Then
                 lineNumber = 8
-                myNewFileName = SaveHTMLAsPDF(m_myWordApp, strPath)
+                myNewFileName = SaveDOCAsPDF(m_myWordApp, strPath)
                 WriteToLog("PrintHTML", "myNewFileName: " & myNewFileName)
                 lineNumber = 10
                 ProcessInfo.PrintFileName = myNewFileName
@@ -1630,7 +1699,7 @@ ErrHandler:
         Dim myFilenameENbuxxx As String
         Dim myDestFileExtension As String
         Dim myFileNames As ArrayList
-        Dim objRDOMail As Redemption.SafeMailItem
+        Dim objRDOMail As Redemption.RDOMail
         Dim objOLMail As Microsoft.Office.Interop.Outlook.MailItem
         Dim lineNumber As Integer = 2
 
@@ -1730,8 +1799,7 @@ ErrHandler:
                 lineNumber = 36
             ElseIf myDestFileExtension = ".msg" Or myDestFileExtension = ".eml" Or myDestFileExtension = ".tnef" Then
                 objOLMail = ProcessInfo.olApp.CreateItem(0)
-                objRDOMail = CreateObject("SSOutlook.SSSafeMailItem", "")
-                objRDOMail.Item = objOLMail
+                objRDOMail = ProcessInfo.RdoSession.GetRDOObjectFromOutlookObject(objOLMail)
                 If myDestFileExtension = ".msg" Then
                     objRDOMail.Import(myFilenameENbuxxx, 3)
                 ElseIf myDestFileExtension = ".eml" Then
