@@ -9,56 +9,15 @@ Imports PrintOnDemand.PrintOnDemandShared
 ''' don't-show-again check. Every print lands as a job file in a spool folder of the test's own.
 ''' </summary>
 Public Class AttachmentTests
-    Implements IDisposable
-
-    Private Const Section As String = "PrintOnDemand"
-    Private ReadOnly m_dir As String
-    Private ReadOnly m_saved As New Dictionary(Of String, String)
+    Inherits SpoolTestBase
 
     Public Sub New()
-        m_dir = Path.Combine(Path.GetTempPath(), "AttachmentTests-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(m_dir)
-        Environment.SetEnvironmentVariable("PRINTONDEMAND_SPOOL", Path.Combine(m_dir, "spool"))
-        For Each key As String In {"SuppressZeroNotifications", "ExceptionsList", "PrintWithOutlook", "PauseForSeconds"}
-            m_saved(key) = GetSetting(AppTitle(), Section, key, "")
-        Next
-        SaveSetting(AppTitle(), Section, "SuppressZeroNotifications", "0")
-        SaveSetting(AppTitle(), Section, "ExceptionsList", "")
-        SaveSetting(AppTitle(), Section, "PrintWithOutlook", "0")
-        SaveSetting(AppTitle(), Section, "PauseForSeconds", "0")
-        BoxCloser.Reset()
+        MyBase.New(New Dictionary(Of String, String) From {
+                   {"SuppressZeroNotifications", "0"}, {"ExceptionsList", ""}, {"PrintWithOutlook", "0"}, {"PauseForSeconds", "0"}})
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each pair In m_saved
-            If pair.Value = "" Then
-                Try
-                    DeleteSetting(AppTitle(), Section, pair.Key)
-                Catch ex As Exception
-                End Try
-            Else
-                SaveSetting(AppTitle(), Section, pair.Key, pair.Value)
-            End If
-        Next
-        BoxCloser.Reset()
-        Environment.SetEnvironmentVariable("PRINTONDEMAND_SPOOL", Nothing)
-        Try
-            Directory.Delete(m_dir, True)
-        Catch ex As Exception
-        End Try
-    End Sub
-
-    Private Shared Function AppTitle() As String
-        Return ElnetoShared.CYSUtil.YSUtil_GetAppTitle()
-    End Function
-
-    ''' <summary>The jobs in the spool, each as its whole file text.</summary>
-    Private Shared Function Jobs() As List(Of String)
-        Return Directory.GetFiles(PrintSpool.Spool.Folder()).OrderBy(Function(f) f).Select(Function(f) File.ReadAllText(f)).ToList()
-    End Function
 
     Private Shared Function JobFor(ByVal jobs As List(Of String), ByVal extension As String) As String
-        Return jobs.Single(Function(j) j.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)(0).EndsWith(extension, StringComparison.OrdinalIgnoreCase))
+        Return jobs.Single(Function(j) Source(j).EndsWith(extension, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Private Const CsvText As String = "Item,Qty" & vbCrLf & "Paper,500" & vbCrLf
@@ -97,7 +56,7 @@ Public Class AttachmentTests
         Dim all As List(Of String) = Jobs()
         Assert.Equal(3, all.Count)
         ' report.csv and nested.zip's inner.csv through Excel, notes.txt through Word.
-        Dim csvJobs = all.Where(Function(j) j.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)(0).EndsWith(".csv")).ToList()
+        Dim csvJobs = all.Where(Function(j) Source(j).EndsWith(".csv")).ToList()
         Assert.Equal(2, csvJobs.Count)
         Assert.Contains(csvJobs, Function(j) j.Contains("Paper,500"))
         Assert.Contains(csvJobs, Function(j) j.Contains("North,42"))
@@ -106,54 +65,20 @@ Public Class AttachmentTests
         Assert.DoesNotContain(BoxCloser.Shown(), Function(t) t.Contains("PrintZip"))
     End Sub
 
-    ''' <summary>A mail file with the given attachments (name, bytes).</summary>
-    Private Function WriteMail(ByVal name As String, ByVal ParamArray attachments As Tuple(Of String, Byte())()) As String
-        Dim sb As New StringBuilder
-        sb.Append("From: Ann Sender <ann@example.com>" & vbCrLf)
-        sb.Append("To: Bob Reader <bob@example.com>" & vbCrLf)
-        sb.Append("Subject: " & name & vbCrLf)
-        sb.Append("Date: Mon, 02 Jun 2025 10:00:00 +0000" & vbCrLf)
-        sb.Append("Message-ID: <" & Guid.NewGuid().ToString("N") & "@example.com>" & vbCrLf)
-        sb.Append("MIME-Version: 1.0" & vbCrLf)
-        sb.Append("Content-Type: multipart/mixed; boundary=""part-boundary""" & vbCrLf & vbCrLf)
-        sb.Append("--part-boundary" & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf & vbCrLf)
-        sb.Append("Please print what is attached." & vbCrLf)
-        For Each a In attachments
-            sb.Append("--part-boundary" & vbCrLf)
-            sb.Append("Content-Type: application/octet-stream; name=""" & a.Item1 & """" & vbCrLf)
-            sb.Append("Content-Disposition: attachment; filename=""" & a.Item1 & """" & vbCrLf)
-            sb.Append("Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf)
-            sb.Append(Convert.ToBase64String(a.Item2, Base64FormattingOptions.InsertLineBreaks) & vbCrLf)
-        Next
-        sb.Append("--part-boundary--" & vbCrLf)
-        Dim mailPath As String = Path.Combine(m_dir, name & ".eml")
-        File.WriteAllText(mailPath, sb.ToString())
-        Return mailPath
-    End Function
+    Private Const MailText As String = "Please print what is attached."
+    Private Const Binary As String = "application/octet-stream"
 
     ''' <summary>A CPrintItem set up as the module sets it up for Print Attachments on this mail.</summary>
     Private Shared Function AttachmentsOnly(ByVal mailPath As String) As CPrintItem
-        Dim app As New Microsoft.Office.Interop.Outlook.Application
-        Dim session As Redemption.RDOSession = CreateObject("SSOutlook.SSRDOSession")
-        session.MAPIOBJECT = app.GetNamespace("MAPI").MAPIOBJECT
-        Dim mail As New Microsoft.Office.Interop.Outlook.MailItem(mailPath)
-        Dim printer As New CPrintItem
-        printer.ProcessInfo.olApp = app
-        printer.ProcessInfo.RdoSession = session
-        printer.ProcessInfo.RDOMail = session.GetRDOObjectFromOutlookObject(mail)
-        printer.ProcessInfo.PrintEverything = False
-        printer.ProcessInfo.TheOptions.WhatToPrintEmailWanted = False
-        printer.ProcessInfo.TheOptions.WhatToPrintAttachmentsWanted = True
-        printer.ProcessInfo.TheOptions.WhatToPrintAttachmentsFilter = "*"
-        Return printer
+        Return PrinterFor(mailPath, False, True, False)
     End Function
 
     <Fact>
     Public Sub PrintItem_PrintsSpreadsheetPublisherAndZipAttachmentsEachByItsApplication()
-        Dim mailPath As String = WriteMail("Quarterly papers",
-                                           Tuple.Create("sales.csv", Encoding.UTF8.GetBytes(CsvText)),
-                                           Tuple.Create("flyer.pub", New Byte() {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1, 0, 0, 0, 0}),
-                                           Tuple.Create("bundle.zip", BuildZip()))
+        Dim mailPath As String = WriteMail("Quarterly papers", MailText,
+                                           Tuple.Create("sales.csv", Binary, Encoding.UTF8.GetBytes(CsvText)),
+                                           Tuple.Create("flyer.pub", Binary, New Byte() {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1, 0, 0, 0, 0}),
+                                           Tuple.Create("bundle.zip", Binary, BuildZip()))
 
         Dim printed As Boolean = AttachmentsOnly(mailPath).PrintItem()
 
@@ -170,7 +95,7 @@ Public Class AttachmentTests
 
     <Fact>
     Public Sub PrintItem_MailWithoutAttachments_ShowsZeroBoxUntilItsCheckBoxIsTicked()
-        Dim mailPath As String = WriteMail("Nothing attached")
+        Dim mailPath As String = WriteMail("Nothing attached", MailText)
         Dim zeroBoxes = Function() BoxCloser.Shown().Where(Function(t) t.Contains("Attachments count = 0")).Count()
 
         ' Shown, closed without the tick: it keeps coming.

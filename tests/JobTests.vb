@@ -6,17 +6,18 @@ Imports Xunit
 ''' the stand-in engine and Outlook, and the example's commands.
 ''' </summary>
 Public Class JobTests
+    Inherits SpoolTestBase
+
     Private ReadOnly m_out As New IO.StringWriter
 
     Public Sub New()
+        MyBase.New(New Dictionary(Of String, String))
         Try
-            DeleteSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "PrintOnDemand")
+            DeleteSetting(AppTitle(), Section)
         Catch ex As ArgumentException
         End Try
         ' The host creates Outlook's "Print Attachments" value afresh, as 1.
         Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\16.0\Outlook\Printing").DeleteValue("Print Attachments", False)
-        Environment.SetEnvironmentVariable("PRINTONDEMAND_SPOOL", IO.Path.Combine(IO.Path.GetTempPath(), "spool-" & Guid.NewGuid().ToString("N")))
-        BoxCloser.Reset()
     End Sub
 
     Private Function Start(ParamArray commands As String()) As Host
@@ -27,12 +28,12 @@ Public Class JobTests
         Return example
     End Function
 
-    Private Shared Function Jobs(ByVal example As Host) As List(Of String)
+    Private Shared Overloads Function Jobs(ByVal example As Host) As List(Of String)
         Return example.Jobs.Select(Function(f) IO.File.ReadAllText(f)).ToList()
     End Function
 
     Private Shared Function Setting(ByVal name As String) As String
-        Return GetSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "PrintOnDemand", name, "")
+        Return GetSetting(AppTitle(), Section, name, "")
     End Function
 
     Private Shared Function Caption(ByVal buttons As List(Of CommandBarButton), ByVal id As Integer) As String

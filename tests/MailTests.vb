@@ -12,57 +12,26 @@ Imports PrintOnDemand.PrintOnDemandShared
 ''' lands as a job file in a spool folder of the test's own.
 ''' </summary>
 Public Class MailTests
-    Implements IDisposable
+    Inherits SpoolTestBase
 
-    Private Const Section As String = "PrintOnDemand"
     Private Const OwnerName As String = "Mailbox Owner"
-    Private ReadOnly m_dir As String
-    Private ReadOnly m_saved As New Dictionary(Of String, String)
     Private ReadOnly m_cleanUp As New List(Of String)
     Private m_module As IModuleAPI
     Private m_engine As Engine
 
     Public Sub New()
-        m_dir = Path.Combine(Path.GetTempPath(), "MailTests-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(m_dir)
-        Environment.SetEnvironmentVariable("PRINTONDEMAND_SPOOL", Path.Combine(m_dir, "spool"))
-        For Each key As String In {"SuppressZeroNotifications", "ExceptionsList", "PrintWithOutlook", "PauseForSeconds", "MarkAsReadWanted"}
-            m_saved(key) = GetSetting(AppTitle(), Section, key, "")
-        Next
-        SaveSetting(AppTitle(), Section, "SuppressZeroNotifications", "1")
-        SaveSetting(AppTitle(), Section, "ExceptionsList", "")
-        SaveSetting(AppTitle(), Section, "PrintWithOutlook", "0")
-        SaveSetting(AppTitle(), Section, "PauseForSeconds", "0")
-        SaveSetting(AppTitle(), Section, "MarkAsReadWanted", "1")
-        BoxCloser.Reset()
+        MyBase.New(New Dictionary(Of String, String) From {
+                   {"SuppressZeroNotifications", "1"}, {"ExceptionsList", ""}, {"PrintWithOutlook", "0"}, {"PauseForSeconds", "0"},
+                   {"MarkAsReadWanted", "1"}})
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         If m_module IsNot Nothing Then m_module.YSShutdown()
-        For Each pair In m_saved
-            If pair.Value = "" Then
-                Try
-                    DeleteSetting(AppTitle(), Section, pair.Key)
-                Catch ex As Exception
-                End Try
-            Else
-                SaveSetting(AppTitle(), Section, pair.Key, pair.Value)
-            End If
-        Next
         For Each f As String In m_cleanUp
             File.Delete(f)
         Next
-        BoxCloser.Reset()
-        Environment.SetEnvironmentVariable("PRINTONDEMAND_SPOOL", Nothing)
-        Try
-            Directory.Delete(m_dir, True)
-        Catch ex As Exception
-        End Try
+        MyBase.Dispose()
     End Sub
-
-    Private Shared Function AppTitle() As String
-        Return ElnetoShared.CYSUtil.YSUtil_GetAppTitle()
-    End Function
 
     ''' <summary>A sample mail of stubs/mail, found from the test binary upwards.</summary>
     Private Shared Function Sample(ByVal name As String) As String
@@ -73,20 +42,6 @@ Public Class MailTests
             folder = Path.GetDirectoryName(folder.TrimEnd(Path.DirectorySeparatorChar))
         Loop
         Throw New FileNotFoundException("Sample mail not found", name)
-    End Function
-
-    ''' <summary>The job files in the spool, oldest first.</summary>
-    Private Shared Function JobFiles() As List(Of String)
-        Return Directory.GetFiles(PrintSpool.Spool.Folder()).OrderBy(Function(f) f).ToList()
-    End Function
-
-    Private Shared Function Jobs() As List(Of String)
-        Return JobFiles().Select(Function(f) File.ReadAllText(f)).ToList()
-    End Function
-
-    ''' <summary>The first line of a job: "Source: " and the printed file.</summary>
-    Private Shared Function Source(ByVal job As String) As String
-        Return job.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)(0)
     End Function
 
     ' ---- S/MIME mails made here: signed-data (opaque signed) and enveloped (encrypted) ----
@@ -226,23 +181,6 @@ Public Class MailTests
         Assert.DoesNotContain(Jobs(), Function(j) j.Contains("Sealed body text."))
     End Sub
 
-    ''' <summary>A CPrintItem set up as the module sets it up for the given mail file and options.</summary>
-    Private Shared Function PrinterFor(ByVal mailPath As String, ByVal emailWanted As Boolean) As CPrintItem
-        Dim app As New Application
-        app.GetNamespace("MAPI").CurrentUserName = OwnerName
-        Dim session As Object = CreateObject("SSOutlook.SSRDOSession")
-        session.MAPIOBJECT = app.GetNamespace("MAPI").MAPIOBJECT
-        Dim printer As New CPrintItem
-        printer.ProcessInfo.olApp = app
-        printer.ProcessInfo.RdoSession = session
-        If mailPath IsNot Nothing Then printer.ProcessInfo.RDOMail = session.GetRDOObjectFromOutlookObject(New MailItem(mailPath))
-        printer.ProcessInfo.PrintEverything = False
-        printer.ProcessInfo.TheOptions.WhatToPrintEmailWanted = emailWanted
-        printer.ProcessInfo.TheOptions.WhatToPrintAttachmentsWanted = True
-        printer.ProcessInfo.TheOptions.WhatToPrintAttachmentsFilter = "*"
-        Return printer
-    End Function
-
     <Fact>
     Public Sub Attachment_IsSavedUnderAFreeName_AndInlineImagesAreNotPrinted()
         ' html.eml, its notes.txt renamed so that no other run's file is in the way.
@@ -254,7 +192,7 @@ Public Class MailTests
 
         ' The name is taken: the attachment gets "-0".
         File.WriteAllText(tempFolder & stem & ".txt", "an older file")
-        Assert.True(PrinterFor(mailPath, False).PrintItem())
+        Assert.True(PrinterFor(mailPath, False, True, False, OwnerName).PrintItem())
         Dim printed As List(Of String) = Jobs()
         Assert.Single(printed)
         Assert.EndsWith(stem & "-0.txt", Source(printed(0)))
@@ -263,7 +201,7 @@ Public Class MailTests
         Assert.Equal("Notes for Bob: bring the report.", File.ReadAllText(tempFolder & stem & "-0.txt").Trim())
 
         ' That one is taken too: "-1".
-        Assert.True(PrinterFor(mailPath, False).PrintItem())
+        Assert.True(PrinterFor(mailPath, False, True, False, OwnerName).PrintItem())
         printed = Jobs()
         Assert.Equal(2, printed.Count)
         Assert.Contains(printed, Function(j) Source(j).EndsWith(stem & "-1.txt"))
@@ -274,7 +212,7 @@ Public Class MailTests
     <Fact>
     Public Sub AttachedMail_IsImportedAndPrintedWithItsOwnAttachment()
         ' Print Both on nested.eml: the mail, the attached mail (owner's name on top) and its attachment.
-        Assert.True(PrinterFor(Sample("nested.eml"), True).PrintItem())
+        Assert.True(PrinterFor(Sample("nested.eml"), True, True, False, OwnerName).PrintItem())
         Dim printed As List(Of String) = Jobs()
         Assert.Equal(3, printed.Count)
         Assert.Contains("The mail below is attached.", printed(0))
@@ -297,7 +235,7 @@ Public Class MailTests
             zip.AddEntry("inner.eml", innerMail.ToArray())
             zip.Save(zipPath)
         End Using
-        Dim printer As CPrintItem = PrinterFor(Nothing, True)
+        Dim printer As CPrintItem = PrinterFor(Nothing, True, True, False, OwnerName)
         Assert.True(printer.PrintZip(zipPath, False))
         printed = Jobs()
         Assert.Equal(2, printed.Count)

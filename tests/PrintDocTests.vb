@@ -12,9 +12,8 @@ Imports PrintOnDemand.PrintOnDemandShared
 ''' the inch.
 ''' </summary>
 Public Class PrintDocTests
-    Implements IDisposable
+    Inherits SpoolTestBase
 
-    Private Const Section As String = "PrintOnDemand"
     ' Word's default page: Letter with one-inch margins, so the text starts 10 characters in and is
     ' 65 characters wide.
     Private Const DefaultIndent As Integer = 10
@@ -22,24 +21,12 @@ Public Class PrintDocTests
     Private Const BodyText As String = "Please print this mail and its notes."
     Private Const NotesText As String = "Notes for the meeting on Monday."
 
-    Private ReadOnly m_dir As String
-    Private ReadOnly m_savedSettings As New Dictionary(Of String, String)
     Private ReadOnly m_savedFiles As New Dictionary(Of String, Byte())
 
     Public Sub New()
-        m_dir = Path.Combine(Path.GetTempPath(), "PrintDocTests-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(m_dir)
-        Environment.SetEnvironmentVariable("PRINTONDEMAND_SPOOL", Path.Combine(m_dir, "spool"))
-        For Each key As String In {"PrintWithOutlook", "ExceptionsList", "PauseForSeconds", "NumberOfCopies", "Collate",
-                                   CPrintItem.m_prefPageNumberPosition, CPrintItem.m_prefPageNumberAlignment}
-            m_savedSettings(key) = GetSetting(AppTitle(), Section, key, "")
-            Try
-                DeleteSetting(AppTitle(), Section, key)
-            Catch ex As Exception
-            End Try
-        Next
-        SaveSetting(AppTitle(), Section, "PrintWithOutlook", "0")
-        SaveSetting(AppTitle(), Section, "PauseForSeconds", "0")
+        MyBase.New(New Dictionary(Of String, String) From {
+                   {"PrintWithOutlook", "0"}, {"ExceptionsList", Nothing}, {"PauseForSeconds", "0"}, {"NumberOfCopies", Nothing},
+                   {"Collate", Nothing}, {CPrintItem.m_prefPageNumberPosition, Nothing}, {CPrintItem.m_prefPageNumberAlignment, Nothing}})
         ' No saved page settings unless a test writes them.
         For Each name As String In {"EmailPageSettings.xml", "PageSettings.xml"}
             Dim settingsPath As String = SettingsFile(name)
@@ -48,87 +35,24 @@ Public Class PrintDocTests
                 File.Delete(settingsPath)
             End If
         Next
-        BoxCloser.Reset()
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each pair In m_savedSettings
-            If pair.Value = "" Then
-                Try
-                    DeleteSetting(AppTitle(), Section, pair.Key)
-                Catch ex As Exception
-                End Try
-            Else
-                SaveSetting(AppTitle(), Section, pair.Key, pair.Value)
-            End If
-        Next
+    Public Overrides Sub Dispose()
         For Each name As String In {"EmailPageSettings.xml", "PageSettings.xml"}
             File.Delete(SettingsFile(name))
         Next
         For Each pair In m_savedFiles
             File.WriteAllBytes(pair.Key, pair.Value)
         Next
-        BoxCloser.Reset()
-        Environment.SetEnvironmentVariable("PRINTONDEMAND_SPOOL", Nothing)
-        Try
-            Directory.Delete(m_dir, True)
-        Catch ex As Exception
-        End Try
+        MyBase.Dispose()
     End Sub
-
-    Private Shared Function AppTitle() As String
-        Return ElnetoShared.CYSUtil.YSUtil_GetAppTitle()
-    End Function
 
     Private Shared Function SettingsFile(ByVal name As String) As String
         Return ElnetoShared.CYSUtil.YSUtil_GetAppDataFolder(False) & name
     End Function
 
-    ''' <summary>A mail file with the given attachments (file name, content type, bytes).</summary>
-    Private Function WriteMail(ByVal subject As String, ByVal ParamArray attachments As Tuple(Of String, String, Byte())()) As String
-        Dim sb As New StringBuilder
-        sb.Append("From: Ann Sender <ann@example.com>" & vbCrLf)
-        sb.Append("To: Bob Reader <bob@example.com>" & vbCrLf)
-        sb.Append("Subject: " & subject & vbCrLf)
-        sb.Append("Date: Mon, 02 Jun 2025 10:00:00 +0000" & vbCrLf)
-        sb.Append("Message-ID: <" & Guid.NewGuid().ToString("N") & "@example.com>" & vbCrLf)
-        sb.Append("MIME-Version: 1.0" & vbCrLf)
-        sb.Append("Content-Type: multipart/mixed; boundary=""part-boundary""" & vbCrLf & vbCrLf)
-        sb.Append("--part-boundary" & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf & vbCrLf)
-        sb.Append(BodyText & vbCrLf)
-        For Each a In attachments
-            sb.Append("--part-boundary" & vbCrLf)
-            sb.Append("Content-Type: " & a.Item2 & "; name=""" & a.Item1 & """" & vbCrLf)
-            sb.Append("Content-Disposition: attachment; filename=""" & a.Item1 & """" & vbCrLf)
-            sb.Append("Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf)
-            sb.Append(Convert.ToBase64String(a.Item3, Base64FormattingOptions.InsertLineBreaks) & vbCrLf)
-        Next
-        sb.Append("--part-boundary--" & vbCrLf)
-        Dim mailPath As String = Path.Combine(m_dir, Guid.NewGuid().ToString("N") & ".eml")
-        File.WriteAllText(mailPath, sb.ToString())
-        Return mailPath
-    End Function
-
     Private Shared Function NotesAttachment() As Tuple(Of String, String, Byte())
         Return Tuple.Create("notes.txt", "text/plain", Encoding.UTF8.GetBytes(NotesText))
-    End Function
-
-    ''' <summary>A CPrintItem set up as the module sets it up for a print of this mail.</summary>
-    Private Shared Function PrinterFor(ByVal mailPath As String, ByVal emailWanted As Boolean, ByVal attachmentsWanted As Boolean,
-                                       ByVal everything As Boolean) As CPrintItem
-        Dim app As New Microsoft.Office.Interop.Outlook.Application
-        Dim session As Object = CreateObject("SSOutlook.SSRDOSession")
-        session.MAPIOBJECT = app.GetNamespace("MAPI").MAPIOBJECT
-        Dim mail As New Microsoft.Office.Interop.Outlook.MailItem(mailPath)
-        Dim printer As New CPrintItem
-        printer.ProcessInfo.olApp = app
-        printer.ProcessInfo.RdoSession = session
-        printer.ProcessInfo.RDOMail = session.GetRDOObjectFromOutlookObject(mail)
-        printer.ProcessInfo.PrintEverything = everything
-        printer.ProcessInfo.TheOptions.WhatToPrintEmailWanted = emailWanted
-        printer.ProcessInfo.TheOptions.WhatToPrintAttachmentsWanted = attachmentsWanted
-        printer.ProcessInfo.TheOptions.WhatToPrintAttachmentsFilter = "*"
-        Return printer
     End Function
 
     ''' <summary>A job file: its header (Source, Printer, Copies, Collate, Pages) and its pages' lines.</summary>
@@ -173,8 +97,8 @@ Public Class PrintDocTests
         End Function
     End Class
 
-    Private Shared Function Jobs() As List(Of PrintJob)
-        Return Directory.GetFiles(PrintSpool.Spool.Folder()).OrderBy(Function(f) f).Select(Function(f) New PrintJob(f)).ToList()
+    Private Shared Shadows Function Jobs() As List(Of PrintJob)
+        Return JobFiles().Select(Function(f) New PrintJob(f)).ToList()
     End Function
 
     Private Shared Function Indent(ByVal line As String) As Integer
@@ -191,7 +115,7 @@ Public Class PrintDocTests
     Public Sub PrintItem_MailPrintsThroughWord_WithoutOwnerName_PageNumberWhereSet(ByVal position As String, ByVal alignment As String)
         SaveSetting(AppTitle(), Section, CPrintItem.m_prefPageNumberPosition, position)
         SaveSetting(AppTitle(), Section, CPrintItem.m_prefPageNumberAlignment, alignment)
-        Dim mailPath As String = WriteMail("Page numbers " & position & " " & alignment)
+        Dim mailPath As String = WriteMail("Page numbers " & position & " " & alignment, BodyText)
 
         Assert.True(PrinterFor(mailPath, True, False, False).PrintItem())
 
@@ -226,8 +150,8 @@ Public Class PrintDocTests
 
     <Fact>
     Public Sub PrintItem_AttachedMailPrintsUnderTheMailboxOwnersName_TheMailItselfWithoutIt()
-        Dim inner As Byte() = File.ReadAllBytes(WriteMail("Forwarded minutes"))
-        Dim mailPath As String = WriteMail("Outer mail", Tuple.Create("minutes.eml", "application/octet-stream", inner))
+        Dim inner As Byte() = File.ReadAllBytes(WriteMail("Forwarded minutes", BodyText))
+        Dim mailPath As String = WriteMail("Outer mail", BodyText, Tuple.Create("minutes.eml", "application/octet-stream", inner))
         Dim printer As CPrintItem = PrinterFor(mailPath, True, True, True)
         Dim owner As String = printer.ProcessInfo.RdoSession.CurrentUser.Name
         Assert.False(String.IsNullOrEmpty(owner))
@@ -263,7 +187,7 @@ Public Class PrintDocTests
             "<Margins><Left>50</Left><Right>50</Right><Top>50</Top><Bottom>50</Bottom></Margins></PageSettings>")
         SaveSetting(AppTitle(), Section, "NumberOfCopies", "3")
         SaveSetting(AppTitle(), Section, "Collate", "True")
-        Dim mailPath As String = WriteMail("Margins and copies", NotesAttachment())
+        Dim mailPath As String = WriteMail("Margins and copies", BodyText, NotesAttachment())
         Dim hasPrinter As Boolean = System.Drawing.Printing.PrinterSettings.InstalledPrinters.Count > 0
 
         Assert.True(PrinterFor(mailPath, True, True, False).PrintItem())

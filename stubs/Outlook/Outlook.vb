@@ -65,13 +65,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Property
 
         Public Function CreateItem(ByVal type As OlItemType) As Object
-            Select Case type
-                Case OlItemType.olMailItem : Return New MailItem()
-                Case OlItemType.olAppointmentItem : Return New AppointmentItem("")
-                Case OlItemType.olContactItem : Return New ContactItem("")
-                Case OlItemType.olTaskItem : Return New TaskItem("")
-                Case OlItemType.olNoteItem : Return New NoteItem("")
-            End Select
+            If type = OlItemType.olMailItem Then Return New MailItem()
             Throw New System.NotSupportedException("CreateItem: item type " & type.ToString() & " is not available")
         End Function
 
@@ -119,23 +113,9 @@ Namespace Microsoft.Office.Interop.Outlook
         Public ReadOnly Property Selection As Selection = New Selection()
     End Class
 
+    ''' <summary>The explorer's selected items: Count and a 1-based Item, as Items has.</summary>
     Public Class Selection
-        Private ReadOnly m_items As New System.Collections.Generic.List(Of Object)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return m_items.Count
-            End Get
-        End Property
-
-        Public Function Item(ByVal index As Integer) As Object
-            Return m_items(index - 1)
-        End Function
-
-        ''' <summary>HOST</summary>
-        Public Sub Add(ByVal item As Object)
-            m_items.Add(item)
-        End Sub
+        Inherits Items
 
         ''' <summary>HOST</summary>
         Public Sub Clear()
@@ -180,7 +160,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Items
-        Private ReadOnly m_items As New System.Collections.Generic.List(Of Object)
+        Protected ReadOnly m_items As New System.Collections.Generic.List(Of Object)
 
         Public ReadOnly Property Count As Integer
             Get
@@ -442,8 +422,8 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     ''' <summary>
-    ''' Items of the other types: they exist so that captions follow folders of other types. UnRead and
-    ''' Save are there because the module marks whatever item it printed as read.
+    ''' A note, the item type that an inspector gets nothing for. UnRead and Save are there because the
+    ''' module marks whatever item it printed as read.
     ''' </summary>
     Public Class NoteItem
         Public Sub New(ByVal subject As String)
@@ -451,42 +431,6 @@ Namespace Microsoft.Office.Interop.Outlook
         End Sub
         Public Property Subject As String
         Public ReadOnly Property MessageClass As String = "IPM.StickyNote"
-        Public Property UnRead As Boolean
-
-        Public Sub Save()
-        End Sub
-    End Class
-
-    Public Class AppointmentItem
-        Public Sub New(ByVal subject As String)
-            Me.Subject = subject
-        End Sub
-        Public Property Subject As String
-        Public ReadOnly Property MessageClass As String = "IPM.Appointment"
-        Public Property UnRead As Boolean
-
-        Public Sub Save()
-        End Sub
-    End Class
-
-    Public Class ContactItem
-        Public Sub New(ByVal subject As String)
-            Me.Subject = subject
-        End Sub
-        Public Property Subject As String
-        Public ReadOnly Property MessageClass As String = "IPM.Contact"
-        Public Property UnRead As Boolean
-
-        Public Sub Save()
-        End Sub
-    End Class
-
-    Public Class TaskItem
-        Public Sub New(ByVal subject As String)
-            Me.Subject = subject
-        End Sub
-        Public Property Subject As String
-        Public ReadOnly Property MessageClass As String = "IPM.Task"
         Public Property UnRead As Boolean
 
         Public Sub Save()
