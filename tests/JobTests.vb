@@ -2,8 +2,8 @@ Imports Microsoft.Office.Core
 Imports Xunit
 
 ''' <summary>
-''' One test a job, through the module as the example example joins it: CreateObject, IModuleAPI,
-''' the stand-in engine and Outlook, and the example's commands.
+''' One test a job, through the module as the host example joins it: CreateObject, IModuleAPI,
+''' the stand-in engine and Outlook, and the host's commands.
 ''' </summary>
 Public Class JobTests
     Inherits SpoolTestBase
@@ -26,10 +26,6 @@ Public Class JobTests
             example.Execute(line)
         Next
         Return example
-    End Function
-
-    Private Shared Overloads Function Jobs(ByVal example As Host) As List(Of String)
-        Return example.Jobs.Select(Function(f) IO.File.ReadAllText(f)).ToList()
     End Function
 
     Private Shared Function Setting(ByVal name As String) As String
@@ -103,7 +99,7 @@ Public Class JobTests
     <Fact>
     Public Sub PrintEmail_PrintsTheSelectionLastToFirst_MarksItRead_AndRestoresOutlooksSetting()
         Dim example = Start("select 1 3", "click 1")
-        Dim printed = Jobs(example)
+        Dim printed = Jobs()
         Assert.Equal(2, printed.Count)
         Assert.Contains("Plain hello", printed(0))
         Assert.Contains("HTML with picture", printed(1))
@@ -121,7 +117,7 @@ Public Class JobTests
     <Fact>
     Public Sub PrintEmail_WithPrintWithOutlook_PrintsThroughTheMailItself()
         Dim example = Start("set PrintWithOutlook 1", "select 3", "click 1")
-        Dim printed = Jobs(example).Single()
+        Dim printed = Jobs().Single()
         Assert.Contains("Plain hello", printed)
         Assert.DoesNotContain(".mhtml", printed)
     End Sub
@@ -140,7 +136,7 @@ Public Class JobTests
     <Fact>
     Public Sub PrintAttachments_PrintsEachRealAttachment_ButNotTheMail()
         Dim example = Start("select 1", "click 2")
-        Dim printed = Jobs(example).Single()
+        Dim printed = Jobs().Single()
         Assert.DoesNotContain("Subject: HTML with picture", printed)
         Assert.False(Unread(example, 1))
     End Sub
@@ -148,7 +144,7 @@ Public Class JobTests
     <Fact>
     Public Sub PrintBoth_PrintsTheMail_AndANestedMailWithItsOwnAttachment()
         Dim example = Start("select 2", "click 5")
-        Dim printed = Jobs(example)
+        Dim printed = Jobs()
         Assert.Equal(3, printed.Count)
         Assert.Contains("Fw: Inner message", printed(0))
         Assert.Contains(printed.Skip(1), Function(t) t.Contains("Subject: Inner message"))
@@ -157,7 +153,7 @@ Public Class JobTests
     <Fact>
     Public Sub SignedItem_IsOpenedThroughItsContent_AndPrinted()
         Dim example = Start("select 4", "click 5")
-        Dim printed = Jobs(example)
+        Dim printed = Jobs()
         Assert.True(printed.Count >= 2)
         Assert.Contains("Signed note", printed(0))
         Assert.False(Unread(example, 4))
@@ -166,10 +162,10 @@ Public Class JobTests
     <Fact>
     Public Sub InspectorButtonsAndMenuEntries_PrintTheOpenItem()
         Dim example = Start("open 1", "click 3")
-        Assert.Contains("HTML with picture", Jobs(example).Single())
+        Assert.Contains("HTML with picture", Jobs().Single())
         example.Execute("menu 4")
         Assert.Equal(2, example.Jobs.Count)
-        Assert.DoesNotContain("Subject: HTML with picture", Jobs(example)(1))
+        Assert.DoesNotContain("Subject: HTML with picture", Jobs()(1))
         example.Execute("menu 6")
         Assert.Equal(4, example.Jobs.Count)
     End Sub
@@ -182,11 +178,11 @@ Public Class JobTests
         example.Execute("set EnablePrintEmailHotkey 1")
         example.Execute("message RefreshEmailHotkey")
         example.Execute("key F8")
-        Assert.Contains("Plain hello", Jobs(example).Single())
+        Assert.Contains("Plain hello", Jobs().Single())
 
         example.Execute("open 1")
         example.Execute("key F8")
-        Assert.Contains("HTML with picture", Jobs(example)(1))
+        Assert.Contains("HTML with picture", Jobs()(1))
     End Sub
 
     <Fact>

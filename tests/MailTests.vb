@@ -87,7 +87,7 @@ Public Class MailTests
         app.GetNamespace("MAPI").CurrentUserName = OwnerName
         ' Outlook keeps its print options under this key; the module sets and restores a value in it.
         Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\16.0\Outlook\Printing").Close()
-        m_engine = New Engine(app, TextWriter.Null)
+        m_engine = New Engine(app)
         Dim moduleAssembly = GetType(CPrintItem).Assembly
         m_module = CType(CreateObject("CPrintOnDemand_NET.CPrintOnDemand"), IModuleAPI)
         Dim engineObject As Object = m_engine

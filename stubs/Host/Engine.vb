@@ -1,6 +1,6 @@
 ' Host example: the stand-in for the Outlook add-in engine (RalvoNix). It implements the engine's
 ' side of the contract, IEngineAPI: it keeps the module's buttons, menu entries, hotkeys and
-' subscriptions in lists, prints each change, and writes the module's log lines to a log file.
+' subscriptions in lists (the host prints their changes) and writes the module's log lines to a log file.
 Imports ElnetoInterfaceEngine
 Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop.Outlook
@@ -16,7 +16,6 @@ Public Class Engine
     Implements IEngineAPI
 
     Private ReadOnly m_app As Application
-    Private ReadOnly m_out As IO.TextWriter
     Public ReadOnly ExplorerButtons As New List(Of CommandBarButton)
     Public ReadOnly InspectorButtons As New List(Of CommandBarButton)
     Public ReadOnly Menus As New List(Of MenuEntry)
@@ -24,9 +23,8 @@ Public Class Engine
     Public ReadOnly Subscriptions As New List(Of EventSelectors.EventSelectorType)
     Public ReadOnly LogPath As String = IO.Path.Combine(IO.Path.GetTempPath(), "PrintOnDemandHost.log")
 
-    Public Sub New(ByVal app As Application, ByVal out As IO.TextWriter)
+    Public Sub New(ByVal app As Application)
         m_app = app
-        m_out = out
     End Sub
 
     Public ReadOnly Property olApp As Application Implements IEngineAPI.olApp

@@ -42,7 +42,7 @@ Public Class Host
         watcher.IsBackground = True
         watcher.Start()
 
-        Engine = New Engine(App, out)
+        Engine = New Engine(App)
         Reflection.Assembly.Load("PrintOnDemand")
         [Module] = CType(CreateObject("CPrintOnDemand_NET.CPrintOnDemand"), IModuleAPI)
         m_out.WriteLine("Loaded {0} (key {1}, registry name {2}, version {3}, licensed to '{4}')", [Module].FriendlyName, [Module].Key, [Module].RegistryName, [Module].Version, [Module].User)
