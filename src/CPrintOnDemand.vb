@@ -10,13 +10,13 @@ Imports System.Threading
     Private Const m_addInId As Integer = 22
 
     ''' <summary>
-    ''' Holds the single print in progress. Print replaces it on each call, and DoWork runs it on a
-    ''' worker thread.
+    ''' Holds the latest print. Print replaces it on each call and hands it to DoWork on a worker
+    ''' thread of its own.
     ''' </summary>
     Private WithEvents _ProcessPrint As PrintOnDemandShared.CPrintItem
     ''' <summary>
     ''' Set by Print on the UI thread and cleared by DoWork on the worker thread; the wait loop in
-    ''' Print polls it.
+    ''' Print waits on its own worker instead.
     ''' </summary>
     Private _ProcessBusy As Boolean
 
@@ -159,9 +159,8 @@ L0:
     End Function
     ''' <summary>
     ''' Deletes the files listed in DictPrinted, drops the collections, calls Cleanup through
-    ''' MAPIUtils and releases the engine. DictPrinted is created only in YSExplorerOpen; if it is
-    ''' Nothing the loop raises, and the handler shows a message with the rest of the cleanup not
-    ''' done.
+    ''' MAPIUtils and releases the engine. DictPrinted is created only in YSExplorerOpen; if no
+    ''' explorer was opened there is nothing to delete.
     ''' </summary>
     Private Function YSShutdown() As Integer Implements IModuleAPI.YSShutdown
         Dim i As Long
@@ -178,13 +177,15 @@ L0:
             WriteToLog("Shutdown", "PrintOnDemand is stopping")
 
             'need to be sure that the temp files are killed on shutdown so we reuse DictPrinted!
-            For i = 1 To DictPrinted.Count
-                ' The Collection is 1-based; only paths that still exist on disk are deleted.
-                X = CStr(DictPrinted.Item(i))
-                If My.Computer.FileSystem.FileExists(X) Then
-                    Kill(X)
-                End If
-            Next
+            If Not DictPrinted Is Nothing Then
+                For i = 1 To DictPrinted.Count
+                    ' The Collection is 1-based; only paths that still exist on disk are deleted.
+                    X = CStr(DictPrinted.Item(i))
+                    If My.Computer.FileSystem.FileExists(X) Then
+                        Kill(X)
+                    End If
+                Next
+            End If
             m_colIE = Nothing
             DictPrinted = Nothing
             m_olIE = Nothing
@@ -236,7 +237,7 @@ L0:
 
         ElseIf theMessage = "RefreshEmailButton" Then
             m_engine.YSRemoveButtonExplorer(CObj(Me), m_explorerEmailToolTip)
-            m_engine.YSRemoveButtonInspector(CObj(Me), m_inspectorAttachmentsToolTip)
+            m_engine.YSRemoveButtonInspector(CObj(Me), m_inspectorEmailToolTip)
             yCursor = m_engine.olApp.ActiveExplorer()
             printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
             If printEmailButtonState Then
@@ -262,7 +263,7 @@ L0:
             End If
         ElseIf theMessage = "RefreshAttachmentsButton" Then
             m_engine.YSRemoveButtonExplorer(CObj(Me), m_explorerAttachmentsToolTip)
-            m_engine.YSRemoveButtonInspector(CObj(Me), m_explorerEmailToolTip)
+            m_engine.YSRemoveButtonInspector(CObj(Me), m_inspectorAttachmentsToolTip)
             printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
             If printEmailButtonState Then
                 yCursor = m_engine.olApp.ActiveExplorer()
@@ -444,10 +445,11 @@ L0:
             'Now set the menu options
             buttonTooltip = GetButtonTitleByInspector(inspector)
 
-            ' Menu entries are added whether or not a hotkey is enabled; theHotkey is empty until
-            ' a hotkey setting has been read.
+            ' Menu entries are added whether or not a hotkey is enabled; each shows its own
+            ' action's keystroke, or none when that hotkey is disabled.
             m_engine.YSAddMenuInspector(CObj(Me), m_printInspectorEmailButtonId, 160, m_inspectorEmailToolTip, "&Actions", inspector, theHotkey, m_inspectorEmailFilename, buttonTooltip)
 
+            theHotkey = ""
             printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
             If printEmailButtonState Then
                 theHotkey = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
@@ -457,6 +459,7 @@ L0:
 
             m_engine.YSAddMenuInspector(CObj(Me), m_printInspectorAttachmentsButtonId, 160, m_inspectorAttachmentsToolTip, "&Actions", inspector, theHotkey, m_inspectorAttachmentsFilename, m_inspectorAttachmentsToolTip)
 
+            theHotkey = ""
             printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
             If printEmailButtonState Then
                 theHotkey = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
@@ -561,8 +564,8 @@ L0:
                     ' in the language strings.
                     MsgBox(YSUtil_GetHelpForControl(m_langStrings, CStr(36)), MsgBoxStyle.MsgBoxSetForeground, "Print On Demand")
                 End If
-                ' Restores the value saved above, even when nothing was selected. An error that
-                ' jumps to L0 skips this restore.
+                ' Restores the value saved above, even when nothing was selected; L0 restores it
+                ' after an error.
                 Call AdjustRegistryKey(tRegistryChanged)
 
             Case m_printExplorerAttachmentsButtonId
@@ -762,6 +765,7 @@ L0:
 L0:
         WriteToLog("YSButtonAction", "Error occurred at line " & CStr(BTG) & ".  Reason: " & Err.Description)
         YSUtil_MsgBox("Error occurred at line " & CStr(BTG) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.YSButtonAction")
+        If buttonId = m_printExplorerEmailButtonId Or buttonId = m_printExplorerBothButtonId Or buttonId = m_printInspectorEmailButtonId Then Call AdjustRegistryKey(tRegistryChanged)
 
     End Function
     ''' <summary>
@@ -1332,6 +1336,7 @@ L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & CStr(BTG) & 
 
         Dim currentOptions As PrintOnDemandShared.CPrintItem.Options
         Dim myThread As System.Threading.Thread
+        Dim myProcessPrint As PrintOnDemandShared.CPrintItem
         Dim success As Boolean
 
         On Error GoTo L0
@@ -1352,25 +1357,23 @@ L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & CStr(BTG) & 
             _ProcessPrint.ProcessInfo.LangStrings = m_langStrings
             _ProcessPrint.ProcessInfo.TheOptions = currentOptions
             _ProcessPrint.ProcessInfo.PrintFileName = ""
+            myProcessPrint = _ProcessPrint
 
-            ' The flag must be set before the worker starts. If it were set afterwards, a worker
-            ' that finished quickly would already have cleared it, and the wait loop below would
-            ' never end.
             _ProcessBusy = True
             myThread = New System.Threading.Thread(AddressOf DoWork)
-            myThread.Start()
+            myThread.Start(myProcessPrint)
 
-            ' Blocks the caller until DoWork clears _ProcessBusy. It pumps messages every 100 ms
-            ' so Outlook stays responsive. DoEvents also lets other button, menu or hotkey
-            ' handlers run during this wait, and any such call to Print replaces _ProcessPrint.
-            While _ProcessBusy
+            ' Blocks the caller until this call's own worker has finished. It pumps messages every
+            ' 100 ms so Outlook stays responsive. DoEvents also lets other button, menu or hotkey
+            ' handlers run during this wait; such a call to Print runs its own job and worker.
+            While myThread.IsAlive
                 System.Windows.Forms.Application.DoEvents()
                 System.Threading.Thread.Sleep(100)
             End While
 
             ' Read only after the worker has finished. Dispose follows, so nothing on
-            ' _ProcessPrint is used after this block.
-            success = _ProcessPrint.ProcessInfo.success
+            ' myProcessPrint is used after this block.
+            success = myProcessPrint.ProcessInfo.success
             If success Then
                 WriteToLog("YSSendMessage", "Successfully printed email with subject '" & myRDOMail.Subject & "'")
             Else
@@ -1380,7 +1383,7 @@ L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & CStr(BTG) & 
             YSUtil_DestroyComObject(myRDOMail)
             ' Clears only the local ByVal copy; the caller's variable still holds its reference.
             myRDOMail = Nothing
-            _ProcessPrint.Dispose()
+            myProcessPrint.Dispose()
 
 
 
@@ -1601,13 +1604,13 @@ L0:
 #Region "OnePrintQueueProcesingWorker"
 
     ''' <summary>
-    ''' Worker body for Print; it uses the _ProcessPrint that was set before the thread started.
+    ''' Worker body for Print; it runs the job that Print handed to its thread.
     ''' </summary>
-    Private Sub DoWork()
+    Private Sub DoWork(ByVal processPrint As Object)
 
         Try
 
-            With _ProcessPrint
+            With CType(processPrint, PrintOnDemandShared.CPrintItem)
 
                 .PrintItem()
 
@@ -1617,7 +1620,6 @@ L0:
         End Try
 
         ' Reached whether PrintItem returns or throws, because the Catch takes every exception.
-        ' This is the only place that releases the wait loop in Print.
         _ProcessBusy = False
     End Sub
 

@@ -115,6 +115,23 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub PrintEmail_AClickWhileAPrintWaits_RunsItsOwnPrint_AndBothItemsAreMarkedRead()
+        ' One print on its own first: Mono's WinForms can't load its fonts for two boxes at once.
+        Dim example = Start("select 1", "click 1", "select 3")
+        Dim clickDuringTheWait As New Windows.Forms.Timer With {.Interval = 1}
+        AddHandler clickDuringTheWait.Tick, Sub()
+                                                clickDuringTheWait.Stop()
+                                                example.Execute("select 2")
+                                                example.Execute("click 5")
+                                            End Sub
+        clickDuringTheWait.Start()
+        example.Execute("click 1")
+        Assert.Equal(5, Jobs().Count)
+        Assert.False(Unread(example, 2))
+        Assert.False(Unread(example, 3))
+    End Sub
+
+    <Fact>
     Public Sub PrintEmail_WithPrintWithOutlook_PrintsThroughTheMailItself()
         Dim example = Start("set PrintWithOutlook 1", "select 3", "click 1")
         Dim printed = Jobs().Single()
