@@ -74,7 +74,8 @@ Public Class AttachmentTests
     End Function
 
     <Fact>
-    Public Sub PrintItem_PrintsSpreadsheetPublisherAndZipAttachmentsEachByItsApplication()
+    Public Sub PrintItem_PrintsSpreadsheetPublisherAndZipAttachmentsEachByItsApplication_AndQuitsPublisher()
+        Dim publishersRunning As Integer = Microsoft.Office.Interop.Publisher.Application.Running
         Dim mailPath As String = WriteMail("Quarterly papers", MailText,
                                            Tuple.Create("sales.csv", Binary, Encoding.UTF8.GetBytes(CsvText)),
                                            Tuple.Create("flyer.pub", Binary, New Byte() {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1, 0, 0, 0, 0}),
@@ -87,6 +88,7 @@ Public Class AttachmentTests
         ' sales.csv, flyer.pub, and from bundle.zip: report.csv, notes.txt, inner.csv.
         Assert.Equal(5, all.Count)
         Assert.Contains("Publisher document: flyer", JobFor(all, ".pub"))
+        Assert.Equal(publishersRunning, Microsoft.Office.Interop.Publisher.Application.Running)
         Assert.Contains(all, Function(j) j.Contains("Paper,500") AndAlso j.Contains("sales"))
         Assert.Contains(all, Function(j) j.Contains(TxtText))
         Assert.DoesNotContain(all, Function(j) j.Contains(SecretText))

@@ -690,7 +690,9 @@ ErrHandler:
                 mypubDocument.PrintOutEx(myfromPage, mytoPage, strPath1, mycopies, mycollate, Microsoft.Office.Interop.Publisher.PbPrintStyle.pbPrintStyleDefault)
                 result = True
                 WriteToLog("PrintPub", "result" & result)
+                mypubDocument.Close()
             End If
+            mypubApplication.Quit()
         Catch ex As Exception
             Call YSUtil_MsgBox("Error occurred at Line: " & lineNumber & ".  Reason: " & ex.GetBaseException.ToString, MsgBoxResult.Ok, "PrintOnDemand.PrintPub")
         End Try
@@ -753,10 +755,10 @@ ErrHandler:
 
         pdfWriter.WriteLine("<Password></Password>")
 
-        ProcessInfo.PrintFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;")
+        Dim xmlFileName As String = ProcessInfo.PrintFileName.Replace("&", "&amp;")
 
-        WriteToLog("PrintItem", "New strPath: " & ProcessInfo.PrintFileName)
-        pdfWriter.WriteLine("<FileToPrint>CDATA[" & ProcessInfo.PrintFileName & "]</FileToPrint>")
+        WriteToLog("PrintItem", "New strPath: " & xmlFileName)
+        pdfWriter.WriteLine("<FileToPrint>CDATA[" & xmlFileName & "]</FileToPrint>")
         pdfWriter.WriteLine("</PrinterRequest>")
 
         pdfWriter.Flush()
@@ -813,10 +815,10 @@ ErrHandler:
             pdfWriter.WriteLine("<PDF_DPI>" & PDF_DPI & "</PDF_DPI>")
             pdfWriter.WriteLine("<Password></Password>")
 
-            ProcessInfo.PrintFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;")
+            xmlFileName = ProcessInfo.PrintFileName.Replace("&", "&amp;")
 
-            WriteToLog("PrintItem", "New strPath: " & ProcessInfo.PrintFileName)
-            pdfWriter.WriteLine("<FileToPrint>CDATA[" & ProcessInfo.PrintFileName & "]</FileToPrint>")
+            WriteToLog("PrintItem", "New strPath: " & xmlFileName)
+            pdfWriter.WriteLine("<FileToPrint>CDATA[" & xmlFileName & "]</FileToPrint>")
             pdfWriter.WriteLine("</PrinterRequest>")
 
             pdfWriter.Flush()
@@ -1392,6 +1394,7 @@ ErrHandler:
 
 ErrHandler:
         Call YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.PrintXLS")
+        If Not mySreadsheetApplication Is Nothing Then mySreadsheetApplication.Quit()
 
         Return result
     End Function
@@ -1466,8 +1469,8 @@ ErrHandler:
             pdfWriter.WriteLine("<PDF_DPI>300</PDF_DPI>")
             pdfWriter.WriteLine("<Password></Password>")
 
-            strPath = strPath.Replace("&", "&amp;")
-            pdfWriter.WriteLine("<FileToPrint>CDATA[" & strPath & "]</FileToPrint>")
+            Dim xmlPath As String = strPath.Replace("&", "&amp;")
+            pdfWriter.WriteLine("<FileToPrint>CDATA[" & xmlPath & "]</FileToPrint>")
             pdfWriter.WriteLine("</PrinterRequest>")
 
             pdfWriter.Flush()
@@ -1642,10 +1645,10 @@ ErrHandler:
         pdfWriter.WriteLine("<PDF_DPI>300</PDF_DPI>")
         pdfWriter.WriteLine("<Password></Password>")
 
-        strPath = strPath.Replace("&", "&amp;")
-        WriteToLog("PrintItem", "New strPath: " & strPath)
+        Dim xmlPath As String = strPath.Replace("&", "&amp;")
+        WriteToLog("PrintItem", "New strPath: " & xmlPath)
 
-        pdfWriter.WriteLine("<FileToPrint>CDATA[" & strPath & "]</FileToPrint>")
+        pdfWriter.WriteLine("<FileToPrint>CDATA[" & xmlPath & "]</FileToPrint>")
         pdfWriter.WriteLine("</PrinterRequest>")
 
         pdfWriter.Flush()
@@ -1836,6 +1839,7 @@ ErrHandler:
         Exit Function
 ErrHandler:
         Call YSUtil_MsgBox("Error occurred at line: " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.PrintZip")
+        If Not zipMyC1ZipFile Is Nothing Then zipMyC1ZipFile.Close()
         Return result
 
     End Function
@@ -2032,7 +2036,7 @@ ErrHandler:
                             End If
 
                         ElseIf UCase(strExtension) = "DOC" Or UCase(strExtension) = "DOCM" Or UCase(strExtension) = "DOCX" Or
-                            UCase(strExtension) = "DOTX" Or UCase(strExtension) = "RTF" Or UCase(strExtension) = "DOTM" Then
+                            UCase(strExtension) = "DOTX" Or UCase(strExtension) = "RTF" Or UCase(strExtension) = "DAT" Or UCase(strExtension) = "DOTM" Then
 
                             If UCase(strExtension) = "DAT" Then
                                 If GetFileTextUnicode(formattedFileName) = False Then
