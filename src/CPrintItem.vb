@@ -723,6 +723,8 @@ PROC_ERR:
                 CYSUtil.YSUtil_DestroyComObject(attachment)
                 attachment = Nothing
             Next
+        Else
+            noPrint = True
         End If
 PROC_EXIT:
         Return noPrint
@@ -793,7 +795,9 @@ PROC_ERR:
                 iStep = 8
                 myDoc.PrintOutEx(fromPage, toPage, myFileName, copies, collate)
                 PrintPub = True
+                myDoc.Close()
             End If
+            myApp.Quit()
 
         Catch ex As Exception
             CYSUtil.YSUtil_MsgBox("Error occurred at Line: " & iStep & ".  Reason: " & ex.GetBaseException.ToString, MsgBoxResult.Ok, "PrintOnDemand.PrintPub")
@@ -838,9 +842,9 @@ PROC_ERR:
         sWriter.WriteLine("<Password>" & "" & "</Password>")
 #End Region
 
-        strPath = strPath.Replace("&", "&amp;")
-        WriteToLog("PrintItem", "New strPath: " & strPath)
-        sWriter.WriteLine("<FileToPrint>" & "CDATA[" & strPath & "]" & "</FileToPrint>")
+        Dim xmlPath As String = strPath.Replace("&", "&amp;")
+        WriteToLog("PrintItem", "New strPath: " & xmlPath)
+        sWriter.WriteLine("<FileToPrint>" & "CDATA[" & xmlPath & "]" & "</FileToPrint>")
 
         sWriter.WriteLine("</PrinterRequest>")
         sWriter.Flush()
@@ -964,6 +968,7 @@ PROC_EXIT:
 
 PROC_ERR:
         CYSUtil.YSUtil_MsgBox("Error occurred at line " & iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.PrintXLS")
+        If Not myXLSApp Is Nothing Then myXLSApp.Quit()
         PrintXLS = False
         GoTo PROC_EXIT
     End Function
@@ -1020,8 +1025,8 @@ PROC_ERR:
             sWriter.WriteLine("<Password>" & "" & "</Password>")
 
             WriteToLog("PrintItem", "New strPath: " & strPath)
-            strPath = strPath.Replace("&", "&amp;")
-            sWriter.WriteLine("<FileToPrint>" & "CDATA[" & strPath & "]" & "</FileToPrint>")
+            Dim xmlPath As String = strPath.Replace("&", "&amp;")
+            sWriter.WriteLine("<FileToPrint>" & "CDATA[" & xmlPath & "]" & "</FileToPrint>")
 
             sWriter.WriteLine("</PrinterRequest>")
             sWriter.Flush()
@@ -1058,6 +1063,7 @@ PROC_EXIT:
 
 PROC_ERR:
         CYSUtil.YSUtil_MsgBox("Error occurred at line " & iStep & ". Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.PrintHTML")
+        If Not m_myWordApp Is Nothing Then CloseWord()
         PrintHTML = False
         GoTo PROC_EXIT
 
@@ -1094,9 +1100,9 @@ PROC_ERR:
         sWriter.WriteLine("<PDF_DPI>" & pdfDPI & "</PDF_DPI>")
         sWriter.WriteLine("<Password>" & "" & "</Password>")
 
-        strPath = strPath.Replace("&", "&amp;")
-        WriteToLog("PrintItem", "New strPath: " & strPath)
-        sWriter.WriteLine("<FileToPrint>" & "CDATA[" & strPath & "]" & "</FileToPrint>")
+        Dim xmlPath As String = strPath.Replace("&", "&amp;")
+        WriteToLog("PrintItem", "New strPath: " & xmlPath)
+        sWriter.WriteLine("<FileToPrint>" & "CDATA[" & xmlPath & "]" & "</FileToPrint>")
 
         sWriter.WriteLine("</PrinterRequest>")
         sWriter.Flush()
@@ -1159,7 +1165,6 @@ PROC_EXIT:
 
             myZipFile = New C1.C1Zip.C1ZipFile(myZipInFile)
             myZipEntries = myZipFile.Entries
-            myZipOutFileNoPath = CYSUtil.YSUtil_GetTempFileName(m_section)
             iStep = 6
             WriteToLog("PrintZip", "Count of Attachments: " & myZipEntries.Count)
             For zipIndex = 0 To myZipEntries.Count - 1
@@ -1175,6 +1180,7 @@ PROC_EXIT:
                             iStep = 14
                             myZipOutFileExt = System.IO.Path.GetExtension(myZipOutFile)
                             iStep = 16
+                            myZipOutFileNoPath = CYSUtil.YSUtil_GetTempFileName(m_section)
                             myZipOutFile = myZipOutFileNoPath.Replace(".tmp", myZipOutFileExt)
                             iStep = 18
                             myZipEntry.Extract(myZipOutFile)
@@ -1270,6 +1276,7 @@ PROC_EXIT:
 
 PROC_ERR:
         CYSUtil.YSUtil_MsgBox("Error occurred at line: " & iStep & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.PrintZip")
+        If Not myZipFile Is Nothing Then myZipFile.Close()
         PrintZip = False
         GoTo PROC_EXIT
     End Function
@@ -1442,7 +1449,7 @@ PROC_ERR:
     Friend NotInheritable Class SafeNativeMethods
         Friend Declare Function GetTickCount Lib "kernel32" () As Integer
         Friend Declare Function GetLongPathName Lib "kernel32" Alias "GetLongPathNameA" (ByVal lpszShortPath As String, ByVal lpszLongPath As String, ByVal cchBuffer As Integer) As Integer
-        Friend Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
+        Friend Declare Unicode Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteW" (ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
         Friend Declare Function GetDefaultPrinter Lib "winspool.drv" Alias "GetDefaultPrinterA" (ByVal szPrinter As System.Text.StringBuilder, ByRef bufferSize As Integer) As Boolean
         Friend Declare Function SetDefaultPrinter Lib "winspool.drv" Alias "SetDefaultPrinterA" (ByVal szPrinter As String) As Boolean
     End Class
