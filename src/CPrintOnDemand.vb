@@ -14,11 +14,6 @@ Imports System.Threading
     ''' thread of its own.
     ''' </summary>
     Private WithEvents _ProcessPrint As PrintOnDemandShared.CPrintItem
-    ''' <summary>
-    ''' Set by Print on the UI thread and cleared by DoWork on the worker thread; the wait loop in
-    ''' Print waits on its own worker instead.
-    ''' </summary>
-    Private _ProcessBusy As Boolean
 
     Private Const SEE_MASK_INVOKEIDLIST As Integer = 12
     Private Const SEE_MASK_NOCLOSEPROCESS As Integer = 64
@@ -1359,7 +1354,6 @@ L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & CStr(BTG) & 
             _ProcessPrint.ProcessInfo.PrintFileName = ""
             myProcessPrint = _ProcessPrint
 
-            _ProcessBusy = True
             myThread = New System.Threading.Thread(AddressOf DoWork)
             myThread.Start(myProcessPrint)
 
@@ -1618,9 +1612,6 @@ L0:
         Catch ex As System.Exception
             YSUtil_MsgBox("Error occurred.  Reason: " & ex.Message, MsgBoxResult.Ok, "PrintOnDemand.DoPDFWork_1")
         End Try
-
-        ' Reached whether PrintItem returns or throws, because the Catch takes every exception.
-        _ProcessBusy = False
     End Sub
 
 #End Region
