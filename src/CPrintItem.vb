@@ -37,7 +37,7 @@ Public Class CPrintItem
     Dim PrintPro1 As New PrintBackgroundFalse
     Dim PrintBusy As Boolean
 
-    Dim _WorkStut As PrintBackgroundFalse.PassProccesStut
+    Dim _WorkStruct As PrintBackgroundFalse.PassProcessStruct
 #End Region
 
     Private Const PROCESS_ALL_ACCESS = 2035711
@@ -905,11 +905,11 @@ PROC_EXIT:
 
     Private Sub DoPrint()
         With PrintPro1
-            .ProcessInfo.myWordDoc = _WorkStut.myWordDoc
-            .ProcessInfo.myPrintOutRange = _WorkStut.myPrintOutRange
-            .ProcessInfo.settingCollate = _WorkStut.settingCollate
-            .ProcessInfo.settingCopies = _WorkStut.settingCopies
-            .ProcessInfo.settingPages = _WorkStut.settingPages
+            .ProcessInfo.myWordDoc = _WorkStruct.myWordDoc
+            .ProcessInfo.myPrintOutRange = _WorkStruct.myPrintOutRange
+            .ProcessInfo.settingCollate = _WorkStruct.settingCollate
+            .ProcessInfo.settingCopies = _WorkStruct.settingCopies
+            .ProcessInfo.settingPages = _WorkStruct.settingPages
 
             .PrintFile()
             PrintBusy = False ' This one can be called at only one time.

@@ -16,7 +16,7 @@ Public Class CPrintItem
         Public WhatToPrintAttachmentsFilter As String
     End Structure
 
-    Public Structure PassProccesStut
+    Public Structure PassProcessStruct
         Public TheOptions As Options
         Public PrintFileName As String
         Public Engine As ElnetoInterfaceEngine.IEngineAPI
@@ -85,7 +85,7 @@ Public Class CPrintItem
     End Sub
 
 
-    Public ProcessInfo As PassProccesStut = Nothing
+    Public ProcessInfo As PassProcessStruct = Nothing
 
     Public Function PrintItem() As Boolean
         Dim result As Boolean
@@ -102,10 +102,8 @@ Public Class CPrintItem
         Dim strExtension As String
         Dim myEmailFormat As String
         Dim foundAttachmentToPrint As Boolean
-        Dim result2 As Integer
         Dim lineNumber As Integer
 
-        Dim result3 As Boolean = False
         Dim mhtPath As String = String.Empty
 
         On Error GoTo ErrHandler
@@ -192,9 +190,9 @@ Public Class CPrintItem
         If Not ProcessInfo.TheOptions.WhatToPrintEmailWanted And ProcessInfo.TheOptions.WhatToPrintAttachmentsWanted And numberOfRealAttachments = 0 Then
             Dim skipZeroMessage As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "SuppressZeroNotifications", "0"))
             If skipZeroMessage = 0 Then
-                Dim authorizedAttachment As System.Windows.Forms.CheckState = Windows.Forms.CheckState.Unchecked
-                Call InfoBox.InformationBox.Show("Attachments count = 0", authorizedAttachment, "Print On Demand", New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
-                If authorizedAttachment = Windows.Forms.CheckState.Checked Then
+                Dim dontShowAgain As System.Windows.Forms.CheckState = Windows.Forms.CheckState.Unchecked
+                Call InfoBox.InformationBox.Show("Attachments count = 0", dontShowAgain, "Print On Demand", New System.Drawing.Icon(My.Application.Info.DirectoryPath & "\Images\ElnetoSoftware.ico"), InfoBox.InformationBoxCheckBox.Show, InfoBox.InformationBoxOrder.TopMost)
+                If dontShowAgain = Windows.Forms.CheckState.Checked Then
                     Call SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "SuppressZeroNotifications", "1")
                 End If
             End If
@@ -255,17 +253,17 @@ Public Class CPrintItem
                         formattedFileName = tempPath & attachmentFileName
                         attachmentFileName = formattedFileName
                         Dim fileAdd As Integer
-                        Dim i1 As String
-                        Dim i2 As String
+                        Dim namePart As String
+                        Dim extensionPart As String
                         While Dir(attachmentFileName) <> ""
                             intLastDot = InStrRev(formattedFileName, ".")
 
                             If intLastDot = 0 Then
                                 attachmentFileName = formattedFileName & "-" & fileAdd
                             Else
-                                i1 = Mid(formattedFileName, 1, intLastDot - 1)
-                                i2 = Mid(formattedFileName, intLastDot, Len(formattedFileName) - intLastDot + 1)
-                                attachmentFileName = i1 & "-" & fileAdd & i2
+                                namePart = Mid(formattedFileName, 1, intLastDot - 1)
+                                extensionPart = Mid(formattedFileName, intLastDot, Len(formattedFileName) - intLastDot + 1)
+                                attachmentFileName = namePart & "-" & fileAdd & extensionPart
                             End If
                             fileAdd = fileAdd + 1
                         End While
@@ -286,9 +284,9 @@ Public Class CPrintItem
                         ElseIf UCase(strExtension) = "HTML" Or UCase(strExtension) = "HTM" Or
                             UCase(strExtension) = "MHT" Or UCase(strExtension) = "MHTML" Or UCase(strExtension) = "XML" Or UCase(strExtension) = "TXT" Then
                             lineNumber = 40
-                            Dim printWithOutlook1 As Integer = 0
-                            printWithOutlook1 = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintWithOutlook", 0))
-                            If printWithOutlook1 = 0 Then
+                            Dim printWithOutlook As Integer = 0
+                            printWithOutlook = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintWithOutlook", 0))
+                            If printWithOutlook = 0 Then
                                 rtn = PrintDOC(formattedFileName, False, "")
                             Else
                                 rtn = PrintHTML(formattedFileName)
@@ -322,7 +320,7 @@ Public Class CPrintItem
                             Dim objOLMail As Microsoft.Office.Interop.Outlook.MailItem
                             Dim objRDOMail As Redemption.RDOMail
 
-                            objOLMail = ProcessInfo.olApp.CreateItem(0)
+                            objOLMail = ProcessInfo.olApp.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
                             objRDOMail = ProcessInfo.RdoSession.GetRDOObjectFromOutlookObject(objOLMail)
                             lineNumber = 47
                             If UCase(strExtension) = "MSG" Then
@@ -346,9 +344,7 @@ Public Class CPrintItem
                             lineNumber = 50
                             WriteToLog("CheckEmailFilters", "Printing attachment with default selection at " & formattedFileName)
                             GlobalShared.WaitForFile(formattedFileName, "PrintOnDemand", "Print On Demand")
-                            result3 = True
-                            result2 = ProcessStartPrint(formattedFileName, result3)
-                            If result2 = -1 Then
+                            If ProcessStartPrint(formattedFileName, True) Then
                                 rtn = True
                                 WriteToLog("CheckEmailFilters", "Successfully submitted " & System.IO.Path.GetExtension(formattedFileName) & " print job")
                             End If
@@ -655,7 +651,7 @@ ErrHandler:
     Public Function PrintPub(ByVal strPath As String) As Boolean
         Dim mypubApplication As Microsoft.Office.Interop.Publisher.Application
         Dim mypubDocument As Microsoft.Office.Interop.Publisher.Document
-        Dim mycPronterSettings As CPrinterSettings
+        Dim mycPrinterSettings As CPrinterSettings
         Dim mydrawPrintersettings As PrinterSettings
         Dim mycollate As Boolean
         Dim mycopies As Short
@@ -677,9 +673,9 @@ ErrHandler:
             lineNumber = 4
             If mypubDocument IsNot Nothing Then
                 lineNumber = 6
-                mycPronterSettings = New CPrinterSettings()
-                mydrawPrintersettings = mycPronterSettings.FetchPrinterSettings(False)
-                mycPronterSettings = Nothing
+                mycPrinterSettings = New CPrinterSettings()
+                mydrawPrintersettings = mycPrinterSettings.FetchPrinterSettings(False)
+                mycPrinterSettings = Nothing
 
                 mycollate = mydrawPrintersettings.Collate
                 mycopies = mydrawPrintersettings.Copies
@@ -995,52 +991,52 @@ ErrHandler:
         Dim sentenceText As String
         Dim i As Integer
         Dim maxLines As Integer
-        Dim notFromTo As String
-        Dim notFromNoTo As String
+        Dim fromLabel As String
+        Dim subjectLabel As String
 
         Select Case ProcessInfo.olApp.LanguageSettings.LanguageID(MsoAppLanguageID.msoLanguageIDExeMode)
             Case 1033, 2057, 3081, 4105, 5129, 6153, 7177, 8201, 9225, 10249, 11273, 12297, 13321, 14345 'English
-                notFromTo = "From:"
-                notFromNoTo = "Subject:"
+                fromLabel = "From:"
+                subjectLabel = "Subject:"
             Case 1031, 3079, 4103, 5127 'German
-                notFromTo = "Von:"
-                notFromNoTo = "Betreff:"
+                fromLabel = "Von:"
+                subjectLabel = "Betreff:"
             Case 1034, 3082, 4106, 5130, 6154, 7178, 8202, 9226, 10250, 11274, 12298, 13322, 14346, 15370, 16394, 18442, 19466, 20490 'Spanish
-                notFromTo = "De:"
-                notFromNoTo = "Asunto:"
+                fromLabel = "De:"
+                subjectLabel = "Asunto:"
             Case 2070 'Portuguese
-                notFromTo = "De:"
-                notFromNoTo = "Assunto:"
+                fromLabel = "De:"
+                subjectLabel = "Assunto:"
             Case 1036, 3084, 5132, 6156, 7180, 8204, 9228, 10252, 11276, 12300, 13324, 14348, 15372 'French
-                notFromTo = "De:"
-                notFromNoTo = "Objet:"
+                fromLabel = "De:"
+                subjectLabel = "Objet:"
             Case 1049, 2073 'Russian
-                notFromTo = "Ot:"
-                notFromNoTo = "Тема:"
+                fromLabel = "Ot:"
+                subjectLabel = "Тема:"
             Case 1030 'Danish
-                notFromTo = "Fra:"
-                notFromNoTo = "Emne:"
+                fromLabel = "Fra:"
+                subjectLabel = "Emne:"
             Case 1044, 2068 'Norwegian
-                notFromTo = "Fra:"
-                notFromNoTo = "Emnet:"
+                fromLabel = "Fra:"
+                subjectLabel = "Emnet:"
             Case 1053, 2077 'Swedish
-                notFromTo = "Från:"
-                notFromNoTo = "Ämne:"
+                fromLabel = "Från:"
+                subjectLabel = "Ämne:"
             Case 1040 'Italian
-                notFromTo = "Da:"
-                notFromNoTo = "Oggetto:"
+                fromLabel = "Da:"
+                subjectLabel = "Oggetto:"
             Case 1078 'Dutch
-                notFromTo = "Van:"
-                notFromNoTo = "Onderwerp:"
+                fromLabel = "Van:"
+                subjectLabel = "Onderwerp:"
             Case 1045 'Polish
-                notFromTo = "Z:"
-                notFromNoTo = "Temat:"
+                fromLabel = "Z:"
+                subjectLabel = "Temat:"
             Case 1032 'Greek
-                notFromTo = "Θέμα:"
-                notFromNoTo = "Από:"
+                fromLabel = "Θέμα:"
+                subjectLabel = "Από:"
             Case Else
-                notFromTo = "From:"
-                notFromNoTo = "Subject:"
+                fromLabel = "From:"
+                subjectLabel = "Subject:"
         End Select
 
         maxLines = 0
@@ -1050,7 +1046,7 @@ ErrHandler:
             eachSentence = mySentences.Item(1)
             sentenceText = eachSentence.Text
             WriteToLog("RemoveEmailHeader", "Checking line: " & sentenceText)
-            If sentenceText.StartsWith(notFromTo) And (sentenceText.Contains(notFromNoTo)) Then
+            If sentenceText.StartsWith(fromLabel) And (sentenceText.Contains(subjectLabel)) Then
                 WriteToLog("RemoveEmailHeader", "Removing " & eachSentence.Text)
                 eachSentence.Delete()
                 eachSentence = Nothing
@@ -1060,7 +1056,7 @@ ErrHandler:
                     If Not eachSentence Is Nothing Then
                         sentenceText = eachSentence.Text
                         WriteToLog("RemoveEmailHeader", "Checking line: " & sentenceText)
-                        If sentenceText.StartsWith(notFromNoTo) Then
+                        If sentenceText.StartsWith(subjectLabel) Then
                             maxLines = i
                             Exit For
                         End If
@@ -1318,11 +1314,11 @@ ErrHandler:
 
     'Input: filename at the setting.
     Public Function PrintXLS(ByVal strPath As String) As Boolean
-        Dim mySreadsheetApplication As Microsoft.Office.Interop.Excel.Application
+        Dim mySpreadsheetApplication As Microsoft.Office.Interop.Excel.Application
         Dim mySpreadsheetWorkbooks As Microsoft.Office.Interop.Excel.Workbooks
         Dim mySpreadsheetWorkbook As Microsoft.Office.Interop.Excel.Workbook
 
-        Dim mycPronterSettings As CPrinterSettings
+        Dim mycPrinterSettings As CPrinterSettings
         Dim mydrawPrintersettings As PrinterSettings
         Dim mycollate As Boolean
         Dim mycopies As Short
@@ -1330,7 +1326,7 @@ ErrHandler:
         Dim mytoPage As Integer
         Dim mystrprintername As String
         Dim strPath1 As Object = Nothing
-        Dim intRO As Integer = 2
+        Dim updateLinks As Integer = 2
 
 
         Dim result As Boolean = False
@@ -1341,26 +1337,26 @@ ErrHandler:
 
         Dim lineNumber As Integer = 2
         'Open the XLS file in Excel
-        mySreadsheetApplication = New Microsoft.Office.Interop.Excel.Application
+        mySpreadsheetApplication = New Microsoft.Office.Interop.Excel.Application
 
         'Keep Excel quiet and hidden while printing
-        mySreadsheetApplication.DisplayAlerts = False
-        mySreadsheetApplication.ShowStartupDialog = False
-        mySreadsheetApplication.ShowWindowsInTaskbar = False
-        mySreadsheetApplication.AskToUpdateLinks = False
-        mySreadsheetApplication.Interactive = False
-        mySreadsheetApplication.Visible = False
+        mySpreadsheetApplication.DisplayAlerts = False
+        mySpreadsheetApplication.ShowStartupDialog = False
+        mySpreadsheetApplication.ShowWindowsInTaskbar = False
+        mySpreadsheetApplication.AskToUpdateLinks = False
+        mySpreadsheetApplication.Interactive = False
+        mySpreadsheetApplication.Visible = False
 
         lineNumber = 4
-        mySpreadsheetWorkbooks = mySreadsheetApplication.Workbooks
+        mySpreadsheetWorkbooks = mySpreadsheetApplication.Workbooks
 
-        mySpreadsheetWorkbook = mySpreadsheetWorkbooks.Open(strPath, intRO, True, , , , , , , , , , False)
+        mySpreadsheetWorkbook = mySpreadsheetWorkbooks.Open(strPath, updateLinks, True, , , , , , , , , , False)
 
         If mySpreadsheetWorkbook IsNot Nothing Then
             lineNumber = 6
             mySpreadsheetWorkbook.DoNotPromptForConvert = True
-            mycPronterSettings = New CPrinterSettings()
-            mydrawPrintersettings = mycPronterSettings.FetchPrinterSettings(False)
+            mycPrinterSettings = New CPrinterSettings()
+            mydrawPrintersettings = mycPrinterSettings.FetchPrinterSettings(False)
 
             mycollate = mydrawPrintersettings.Collate
             mycopies = mydrawPrintersettings.Copies
@@ -1379,14 +1375,14 @@ ErrHandler:
         lineNumber = 12
         If mySpreadsheetWorkbooks.Count = 0 Then
             'No workbooks left open, close Excel to release the memory
-            mySreadsheetApplication.Quit()
+            mySpreadsheetApplication.Quit()
         End If
 
         result = True
 
         mySpreadsheetWorkbook = Nothing
         mySpreadsheetWorkbooks = Nothing
-        mySreadsheetApplication = Nothing
+        mySpreadsheetApplication = Nothing
 
         Return result
 
@@ -1394,7 +1390,7 @@ ErrHandler:
 
 ErrHandler:
         Call YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.PrintXLS")
-        If Not mySreadsheetApplication Is Nothing Then mySreadsheetApplication.Quit()
+        If Not mySpreadsheetApplication Is Nothing Then mySpreadsheetApplication.Quit()
 
         Return result
     End Function
@@ -1699,7 +1695,7 @@ ErrHandler:
         Dim zipMyC1ZipEntryCollection As C1ZipEntryCollection
         Dim zipIndex As Integer
         Dim fileAttachment As String
-        Dim myFilenameENbuxxx As String
+        Dim myDestFileName As String
         Dim myDestFileExtension As String
         Dim myFileNames As ArrayList
         Dim objRDOMail As Redemption.RDOMail
@@ -1734,15 +1730,15 @@ ErrHandler:
                         If Not (zipMyC1ZipEntry.IsEncrypted) Then
                             lineNumber = 12
                             fileAttachment = YSUtil_GetTempFileName("PrintOnDemand")
-                            myFilenameENbuxxx = zipMyC1ZipEntry.FileName
+                            myDestFileName = zipMyC1ZipEntry.FileName
                             lineNumber = 14
-                            myDestFileExtension = System.IO.Path.GetExtension(myFilenameENbuxxx)
+                            myDestFileExtension = System.IO.Path.GetExtension(myDestFileName)
                             lineNumber = 16
-                            myFilenameENbuxxx = fileAttachment.Replace(".tmp", myDestFileExtension)
+                            myDestFileName = fileAttachment.Replace(".tmp", myDestFileExtension)
                             lineNumber = 18
-                            zipMyC1ZipEntry.Extract(myFilenameENbuxxx)
+                            zipMyC1ZipEntry.Extract(myDestFileName)
                             lineNumber = 20
-                            myFileNames.Add(myFilenameENbuxxx)
+                            myFileNames.Add(myDestFileName)
                         End If
                     End If
                 End If
@@ -1758,13 +1754,13 @@ ErrHandler:
             lineNumber = 21
             WriteToLog("PrintZip", "zipIndex :" & zipIndex)
 
-            myFilenameENbuxxx = myFileNames.Item(zipIndex)
+            myDestFileName = myFileNames.Item(zipIndex)
 
             lineNumber = 24
-            fileAttachment = "Zipped Attachment: " & myFilenameENbuxxx
+            fileAttachment = "Zipped Attachment: " & myDestFileName
             WriteToLog("PrintZip", "Working On Filename: " & fileAttachment)
 
-            myDestFileExtension = System.IO.Path.GetExtension(myFilenameENbuxxx)
+            myDestFileExtension = System.IO.Path.GetExtension(myDestFileName)
             'do we need to print this type of file?
 
             myDestFileExtension = myDestFileExtension.ToLower
@@ -1772,67 +1768,65 @@ ErrHandler:
 
             lineNumber = 26
             If myDestFileExtension = ".pdf" Then
-                ProcessInfo.PrintFileName = myFilenameENbuxxx
+                ProcessInfo.PrintFileName = myDestFileName
                 rtn = PrintPDF()
                 lineNumber = 28
             ElseIf myDestFileExtension = ".doc" Or myDestFileExtension = ".rtf" Or myDestFileExtension = ".dot" Or
                     myDestFileExtension = ".dotm" Or myDestFileExtension = ".docm" Or myDestFileExtension = ".dotx" Or
                     myDestFileExtension = ".dat" Or myDestFileExtension = ".docx" Then
                 If UCase(myDestFileExtension) = ".DAT" Then
-                    If GetFileTextUnicode(myFilenameENbuxxx) = False Then
-                        rtn = PrintDOC(myFilenameENbuxxx, False, "")
+                    If GetFileTextUnicode(myDestFileName) = False Then
+                        rtn = PrintDOC(myDestFileName, False, "")
                     Else
                         Call YSUtil_MsgBox("Error occurred.  Reason: Dat File is not Acsii data. ", MsgBoxResult.Ok, "PrintOnDemand.PrintItem")
                     End If
                 Else
-                    rtn = PrintDOC(myFilenameENbuxxx, False, "")
+                    rtn = PrintDOC(myDestFileName, False, "")
                 End If
                 lineNumber = 30
 
             ElseIf myDestFileExtension = ".xls" Or myDestFileExtension = ".csv" Or myDestFileExtension = ".xlsm" Or myDestFileExtension = ".xlsx" Or myDestFileExtension = ".xltx" Or myDestFileExtension = ".xltm" Then
-                rtn = PrintXLS(myFilenameENbuxxx)
+                rtn = PrintXLS(myDestFileName)
                 lineNumber = 32
             ElseIf myDestFileExtension = ".jpg" Or myDestFileExtension = ".jpeg" Or myDestFileExtension = ".gif" Or
                     myDestFileExtension = ".tif" Or myDestFileExtension = ".tiff" Or myDestFileExtension = ".png" _
                    Or myDestFileExtension = ".bmp" Then
-                rtn = PrintImage(myFilenameENbuxxx)
+                rtn = PrintImage(myDestFileName)
                 lineNumber = 34
             ElseIf myDestFileExtension = ".txt" Or myDestFileExtension = ".htm" Or myDestFileExtension = ".html" Then
-                rtn = PrintDOC(myFilenameENbuxxx, False, "")
+                rtn = PrintDOC(myDestFileName, False, "")
                 lineNumber = 36
             ElseIf myDestFileExtension = ".msg" Or myDestFileExtension = ".eml" Or myDestFileExtension = ".tnef" Then
-                objOLMail = ProcessInfo.olApp.CreateItem(0)
+                objOLMail = ProcessInfo.olApp.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
                 objRDOMail = ProcessInfo.RdoSession.GetRDOObjectFromOutlookObject(objOLMail)
                 If myDestFileExtension = ".msg" Then
-                    objRDOMail.Import(myFilenameENbuxxx, 3)
+                    objRDOMail.Import(myDestFileName, 3)
                 ElseIf myDestFileExtension = ".eml" Then
-                    objRDOMail.Import(myFilenameENbuxxx, 1024)
+                    objRDOMail.Import(myDestFileName, 1024)
                 ElseIf myDestFileExtension = ".tnef" Then
-                    objRDOMail.Import(myFilenameENbuxxx, 1025)
+                    objRDOMail.Import(myDestFileName, 1025)
                 End If
                 ProcessInfo.AttachmentEmail = objRDOMail
                 rtn = PrintItemAttachment(objRDOMail, ProcessInfo.PrintEverything)
                 If rtn Then
-                    WriteToLog("CheckEmailFilters", "Successfully submitted " & myFilenameENbuxxx & " print job")
+                    WriteToLog("CheckEmailFilters", "Successfully submitted " & myDestFileName & " print job")
                 End If
                 objOLMail = Nothing
                 objRDOMail = Nothing
                 lineNumber = 38
             ElseIf myDestFileExtension = ".zip" Then
-                rtn = PrintZip(myFilenameENbuxxx, printEverything)
+                rtn = PrintZip(myDestFileName, printEverything)
             Else
                 lineNumber = 40
-                Dim result3 As Boolean = True
-                Dim result2 As Integer = ProcessStartPrint(myFilenameENbuxxx, result3)
-                If result2 = -1 Then
+                If ProcessStartPrint(myDestFileName, True) Then
                     rtn = True
-                    WriteToLog("CheckEmailFilters", "Successfully submitted " & System.IO.Path.GetExtension(myFilenameENbuxxx) & " print job")
+                    WriteToLog("CheckEmailFilters", "Successfully submitted " & System.IO.Path.GetExtension(myDestFileName) & " print job")
                 End If
             End If
             If rtn = False Then
                 Exit For
             End If
-            Pause(myFilenameENbuxxx)
+            Pause(myDestFileName)
         Next zipIndex
 
         PrintZip = rtn
@@ -1859,10 +1853,8 @@ ErrHandler:
         Dim strExtension As String
         Dim myEmailFormat As String
         Dim foundAttachmentToPrint As Boolean
-        Dim result2 As Integer
         Dim lineNumber As Integer
 
-        Dim result3 As Boolean = False
         Dim mhtPath As String = String.Empty
 
         On Error GoTo ErrHandler
@@ -1996,17 +1988,17 @@ ErrHandler:
                         formattedFileName = tempPath & attachmentFileName
                         attachmentFileName = formattedFileName
                         Dim fileAdd As Integer
-                        Dim i1 As String
-                        Dim i2 As String
+                        Dim namePart As String
+                        Dim extensionPart As String
                         While Dir(attachmentFileName) <> ""
                             intLastDot = InStrRev(formattedFileName, ".")
 
                             If intLastDot = 0 Then
                                 attachmentFileName = formattedFileName & "-" & fileAdd
                             Else
-                                i1 = Mid(formattedFileName, 1, intLastDot - 1)
-                                i2 = Mid(formattedFileName, intLastDot, Len(formattedFileName) - intLastDot + 1)
-                                attachmentFileName = i1 & "-" & fileAdd & i2
+                                namePart = Mid(formattedFileName, 1, intLastDot - 1)
+                                extensionPart = Mid(formattedFileName, intLastDot, Len(formattedFileName) - intLastDot + 1)
+                                attachmentFileName = namePart & "-" & fileAdd & extensionPart
                             End If
                             fileAdd = fileAdd + 1
                         End While
@@ -2027,9 +2019,9 @@ ErrHandler:
                         ElseIf UCase(strExtension) = "HTML" Or UCase(strExtension) = "HTM" Or
                             UCase(strExtension) = "MHT" Or UCase(strExtension) = "MHTML" Or UCase(strExtension) = "XML" Or UCase(strExtension) = "TXT" Then
                             lineNumber = 40
-                            Dim printWithOutlook1 As Integer = 0
-                            printWithOutlook1 = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintWithOutlook", 0))
-                            If printWithOutlook1 = 0 Then
+                            Dim printWithOutlook As Integer = 0
+                            printWithOutlook = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintWithOutlook", 0))
+                            If printWithOutlook = 0 Then
                                 rtn = PrintDOC(formattedFileName, False, "")
                             Else
                                 rtn = PrintHTML(formattedFileName)
@@ -2063,7 +2055,7 @@ ErrHandler:
                             Dim objOLMail As Microsoft.Office.Interop.Outlook.MailItem
                             Dim objRDOMail As Redemption.RDOMail
 
-                            objOLMail = ProcessInfo.olApp.CreateItem(0)
+                            objOLMail = ProcessInfo.olApp.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
                             objRDOMail = ProcessInfo.RdoSession.GetRDOObjectFromOutlookObject(objOLMail)
                             lineNumber = 47
                             If UCase(strExtension) = "MSG" Then
@@ -2086,9 +2078,7 @@ ErrHandler:
                             lineNumber = 50
                             WriteToLog("CheckEmailFilters", "Printing attachment with default selection at " & formattedFileName)
                             GlobalShared.WaitForFile(formattedFileName, "PrintOnDemand", "Print On Demand")
-                            result3 = True
-                            result2 = ProcessStartPrint(formattedFileName, result3)
-                            If result2 = -1 Then
+                            If ProcessStartPrint(formattedFileName, True) Then
                                 rtn = True
                                 WriteToLog("CheckEmailFilters", "Successfully submitted " & System.IO.Path.GetExtension(formattedFileName) & " print job")
                             End If
