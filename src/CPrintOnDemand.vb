@@ -159,8 +159,8 @@ L0:
     ''' </summary>
     Private Function YSShutdown() As Integer Implements IModuleAPI.YSShutdown
         Dim i As Long
-        Dim X As String
-        Dim myRDOSession As Redemption.MAPIUtils
+        Dim printedFile As String
+        Dim myMAPIUtils As Redemption.MAPIUtils
 
         On Error GoTo L0
 
@@ -175,9 +175,9 @@ L0:
             If Not DictPrinted Is Nothing Then
                 For i = 1 To DictPrinted.Count
                     ' The Collection is 1-based; only paths that still exist on disk are deleted.
-                    X = CStr(DictPrinted.Item(i))
-                    If My.Computer.FileSystem.FileExists(X) Then
-                        Kill(X)
+                    printedFile = CStr(DictPrinted.Item(i))
+                    If My.Computer.FileSystem.FileExists(printedFile) Then
+                        Kill(printedFile)
                     End If
                 Next
             End If
@@ -185,9 +185,9 @@ L0:
             DictPrinted = Nothing
             m_olIE = Nothing
 
-            myRDOSession = CType(CreateObject("SSOutlook.SSMAPIUtils"), Redemption.MAPIUtils)
-            myRDOSession.Cleanup()
-            myRDOSession = Nothing
+            myMAPIUtils = CType(CreateObject("SSOutlook.SSMAPIUtils"), Redemption.MAPIUtils)
+            myMAPIUtils.Cleanup()
+            myMAPIUtils = Nothing
 
             m_engine = Nothing
 
@@ -206,10 +206,10 @@ L0:
     ''' "noerror" in every case, including after an error.
     ''' </summary>
     Private Function YSSendMessage(ByRef theMessage As String) As String Implements IModuleAPI.YSSendMessage
-        Dim yCursor As Microsoft.Office.Interop.Outlook.Explorer
+        Dim activeExplorer As Microsoft.Office.Interop.Outlook.Explorer
 
-        Dim printEmailButtonState As Integer
-        Dim hotkeyKeystrokeEmail As String
+        Dim enabledState As Integer
+        Dim hotkeyKeystroke As String
 
         Dim myHotkey As HookLibrary.KeyStroke
         Dim oldHotkeyKeystroke As String
@@ -223,69 +223,69 @@ L0:
             myHotkey = YSUtil_ConvertToHotkey(oldHotkeyKeystroke)
             m_engine.YSRemoveHotkey(CObj(Me), myHotkey)
 
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0"))
-            If printEmailButtonState Then
-                hotkeyKeystrokeEmail = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeEmail", "F8")
-                myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystrokeEmail)
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0"))
+            If enabledState Then
+                hotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeEmail", "F8")
+                myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystroke)
                 m_engine.YSAddHotkey(CObj(Me), myHotkey)
             End If
 
         ElseIf theMessage = "RefreshEmailButton" Then
             m_engine.YSRemoveButtonExplorer(CObj(Me), m_explorerEmailToolTip)
             m_engine.YSRemoveButtonInspector(CObj(Me), m_inspectorEmailToolTip)
-            yCursor = m_engine.olApp.ActiveExplorer()
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
-            If printEmailButtonState Then
-                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerEmailButtonId, 160, m_explorerEmailToolTip, True, yCursor, m_inspectorEmailFilename, m_inspectorEmailToolTip)
+            activeExplorer = m_engine.olApp.ActiveExplorer()
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
+            If enabledState Then
+                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerEmailButtonId, 160, m_explorerEmailToolTip, True, activeExplorer, m_inspectorEmailFilename, m_inspectorEmailToolTip)
             End If
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
-            If printEmailButtonState Then
-                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, yCursor, m_inspectorAttachmentsFilename, m_explorerAttachmentsToolTip)
-                FolderSwitch(yCursor)
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
+            If enabledState Then
+                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, activeExplorer, m_inspectorAttachmentsFilename, m_explorerAttachmentsToolTip)
+                FolderSwitch(activeExplorer)
             End If
-            yCursor = Nothing
+            activeExplorer = Nothing
 
         ElseIf theMessage = "RefreshAttachmentsHotkey" Then
             oldHotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "OldHotkeyKeystrokeAttachments", "F9")
             myHotkey = YSUtil_ConvertToHotkey(oldHotkeyKeystroke)
             m_engine.YSRemoveHotkey(CObj(Me), myHotkey)
 
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
-            If printEmailButtonState Then
-                hotkeyKeystrokeEmail = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
-                myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystrokeEmail)
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
+            If enabledState Then
+                hotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
+                myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystroke)
                 m_engine.YSAddHotkey(CObj(Me), myHotkey)
             End If
         ElseIf theMessage = "RefreshAttachmentsButton" Then
             m_engine.YSRemoveButtonExplorer(CObj(Me), m_explorerAttachmentsToolTip)
             m_engine.YSRemoveButtonInspector(CObj(Me), m_inspectorAttachmentsToolTip)
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
-            If printEmailButtonState Then
-                yCursor = m_engine.olApp.ActiveExplorer()
-                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, yCursor, m_inspectorAttachmentsFilename, m_explorerAttachmentsToolTip)
-                FolderSwitch(yCursor)
-                yCursor = Nothing
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
+            If enabledState Then
+                activeExplorer = m_engine.olApp.ActiveExplorer()
+                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, activeExplorer, m_inspectorAttachmentsFilename, m_explorerAttachmentsToolTip)
+                FolderSwitch(activeExplorer)
+                activeExplorer = Nothing
             End If
         ElseIf theMessage = "RefreshBothHotkey" Then
             oldHotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "OldHotkeyKeystrokeBoth", "F7")
             myHotkey = YSUtil_ConvertToHotkey(oldHotkeyKeystroke)
             m_engine.YSRemoveHotkey(CObj(Me), myHotkey)
 
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
-            If printEmailButtonState Then
-                hotkeyKeystrokeEmail = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
-                myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystrokeEmail)
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
+            If enabledState Then
+                hotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
+                myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystroke)
                 m_engine.YSAddHotkey(CObj(Me), myHotkey)
             End If
         ElseIf theMessage = "RefreshBothButton" Then
             m_engine.YSRemoveButtonExplorer(CObj(Me), m_explorerBothToolTip)
             m_engine.YSRemoveButtonInspector(CObj(Me), m_explorerBothToolTip)
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
-            If printEmailButtonState Then
-                yCursor = m_engine.olApp.ActiveExplorer()
-                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerBothButtonId, 159, m_explorerBothToolTip, False, yCursor, m_inspectorBothFilename, m_inspectorBothToolTip)
-                FolderSwitch(yCursor)
-                yCursor = Nothing
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
+            If enabledState Then
+                activeExplorer = m_engine.olApp.ActiveExplorer()
+                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerBothButtonId, 159, m_explorerBothToolTip, False, activeExplorer, m_inspectorBothFilename, m_inspectorBothToolTip)
+                FolderSwitch(activeExplorer)
+                activeExplorer = Nothing
             End If
         End If
 
@@ -305,7 +305,7 @@ L0:
     ''' DictPrinted, m_olIE and m_colIE.
     ''' </summary>
     Private Function YSExplorerOpen(ByVal explorer As Microsoft.Office.Interop.Outlook.Explorer) As Integer Implements IModuleAPI.YSExplorerOpen
-        Dim printEmailButtonState As Integer
+        Dim enabledState As Integer
         Dim myHotkey As HookLibrary.KeyStroke
         Dim buttonTooltip As String
 
@@ -333,38 +333,38 @@ L0:
 
         m_engine.YSSubscribeToItemEvent(CObj(Me), EventSelectors.EventSelectorType.OutlookExplorerCurrentFolderChange, "", "")
 
-        printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
-        If printEmailButtonState Then
+        enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
+        If enabledState Then
             buttonTooltip = GetButtonTitleByExplorer(explorer)
             m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerEmailButtonId, 160, m_explorerEmailToolTip, True, explorer, m_inspectorEmailFilename, buttonTooltip)
         End If
 
-        printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
-        If printEmailButtonState Then
+        enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
+        If enabledState Then
             buttonTooltip = "Print Attachments"
             m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerAttachmentsButtonId, 159, m_explorerAttachmentsToolTip, False, explorer, m_inspectorAttachmentsFilename, buttonTooltip)
         End If
 
-        printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
-        If printEmailButtonState Then
+        enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
+        If enabledState Then
             buttonTooltip = "Print Both"
             m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerBothButtonId, 159, m_explorerBothToolTip, False, explorer, m_inspectorBothFilename, buttonTooltip)
         End If
-        printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0"))
-        If printEmailButtonState Then
+        enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0"))
+        If enabledState Then
             Dim theHotkey As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeEmail", "F8")
             myHotkey = YSUtil_ConvertToHotkey(theHotkey)
             m_engine.YSAddHotkey(CObj(Me), myHotkey)
         End If
 
-        printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
-        If printEmailButtonState Then
+        enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
+        If enabledState Then
             Dim theHotkey As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
             myHotkey = YSUtil_ConvertToHotkey(theHotkey)
             m_engine.YSAddHotkey(CObj(Me), myHotkey)
         End If
-        printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
-        If printEmailButtonState Then
+        enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
+        If enabledState Then
             Dim theHotkey As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
             myHotkey = YSUtil_ConvertToHotkey(theHotkey)
             m_engine.YSAddHotkey(CObj(Me), myHotkey)
@@ -403,7 +403,7 @@ L0:
     ''' Error Resume Next skips any failing step without a message, and the later steps still run.
     ''' </summary>
     Private Function YSInspectorOpen(ByVal inspector As Microsoft.Office.Interop.Outlook.Inspector) As Integer Implements IModuleAPI.YSInspectorOpen
-        Dim printEmailButtonState As Integer
+        Dim enabledState As Integer
         Dim myHotkey As HookLibrary.KeyStroke
         Dim buttonTooltip As String = ""
         Dim theHotkey As String = ""
@@ -411,27 +411,27 @@ L0:
         On Error Resume Next
 
         If OutlookTypeName(inspector.CurrentItem) <> "NoteItem" Then
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
-            If printEmailButtonState Then
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
+            If enabledState Then
                 buttonTooltip = GetButtonTitleByInspector(inspector)
                 m_engine.YSAddButtonInspector(CObj(Me), m_printInspectorEmailButtonId, 160, m_inspectorEmailToolTip, True, inspector, m_inspectorEmailFilename, buttonTooltip)
             End If
 
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
-            If printEmailButtonState Then
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
+            If enabledState Then
                 buttonTooltip = "Print Attachments"
                 m_engine.YSAddButtonInspector(CObj(Me), m_printInspectorAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, inspector, m_inspectorAttachmentsFilename, buttonTooltip)
             End If
 
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
-            If printEmailButtonState Then
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
+            If enabledState Then
                 buttonTooltip = "Print Both"
                 m_engine.YSAddButtonInspector(CObj(Me), m_printInspectorBothButtonId, 159, m_inspectorBothToolTip, False, inspector, m_inspectorBothFilename, buttonTooltip)
             End If
 
             'Now set the hotkeys 
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0"))
-            If printEmailButtonState Then
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0"))
+            If enabledState Then
                 theHotkey = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeEmail", "F8")
                 myHotkey = YSUtil_ConvertToHotkey(theHotkey)
                 m_engine.YSAddHotkey(CObj(Me), myHotkey)
@@ -445,8 +445,8 @@ L0:
             m_engine.YSAddMenuInspector(CObj(Me), m_printInspectorEmailButtonId, 160, m_inspectorEmailToolTip, "&Actions", inspector, theHotkey, m_inspectorEmailFilename, buttonTooltip)
 
             theHotkey = ""
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
-            If printEmailButtonState Then
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
+            If enabledState Then
                 theHotkey = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
                 myHotkey = YSUtil_ConvertToHotkey(theHotkey)
                 m_engine.YSAddHotkey(CObj(Me), myHotkey)
@@ -455,8 +455,8 @@ L0:
             m_engine.YSAddMenuInspector(CObj(Me), m_printInspectorAttachmentsButtonId, 160, m_inspectorAttachmentsToolTip, "&Actions", inspector, theHotkey, m_inspectorAttachmentsFilename, m_inspectorAttachmentsToolTip)
 
             theHotkey = ""
-            printEmailButtonState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
-            If printEmailButtonState Then
+            enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
+            If enabledState Then
                 theHotkey = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
                 myHotkey = YSUtil_ConvertToHotkey(theHotkey)
                 m_engine.YSAddHotkey(CObj(Me), myHotkey)
@@ -492,9 +492,9 @@ L0:
         Dim Encrypted As Boolean
         Dim success As Boolean
         Dim tRegistryChanged As Integer
-        ' BTG is a progress marker that the error handler reports, not a source position. Only the
-        ' Both case updates it here.
-        Dim BTG As Integer = 2
+        ' lineNumber is a progress marker that the error handler reports, not a source position.
+        ' Only the Both case updates it here.
+        Dim lineNumber As Integer = 2
         Dim i As Integer
         Dim selectedItemsCount As Integer
         Dim olSelection As Microsoft.Office.Interop.Outlook.Selection
@@ -617,11 +617,11 @@ L0:
                         currentItemRDO = CType(m_rdoSession.GetRDOObjectFromOutlookObject(ItemToProcess, Encrypted), Redemption.RDOMail)
 
                         If Encrypted Then
-                            BTG = 400
-                            BTG = 402
+                            lineNumber = 400
+                            lineNumber = 402
                             encryptedRDOItem = CType(currentItemRDO, Redemption.RDOEncryptedMessage)
                             currentItemRDO = Nothing
-                            BTG = 404
+                            lineNumber = 404
                             currentItemRDO = encryptedRDOItem.GetDecryptedMessage()
 
                             ' For an encrypted plain-text item whose decrypted body comes back
@@ -758,8 +758,8 @@ L0:
 
         Exit Function
 L0:
-        WriteToLog("YSButtonAction", "Error occurred at line " & CStr(BTG) & ".  Reason: " & Err.Description)
-        YSUtil_MsgBox("Error occurred at line " & CStr(BTG) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.YSButtonAction")
+        WriteToLog("YSButtonAction", "Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description)
+        YSUtil_MsgBox("Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.YSButtonAction")
         If buttonId = m_printExplorerEmailButtonId Or buttonId = m_printExplorerBothButtonId Or buttonId = m_printInspectorEmailButtonId Then Call AdjustRegistryKey(tRegistryChanged)
 
     End Function
@@ -783,48 +783,48 @@ L0:
     Private Function YSHotkeyAction(ByRef theHotkey As HookLibrary.KeyStroke) As Integer Implements IModuleAPI.YSHotkeyAction
         On Error GoTo L0
 
-        Dim thisOneExplorer As Boolean
-        Dim Emailhotkey As Boolean
-        Dim vCursor As Microsoft.Office.Interop.Outlook.Application
+        Dim isExplorer As Boolean
+        Dim hotkeyEnabled As Boolean
+        Dim olApp As Microsoft.Office.Interop.Outlook.Application
         Dim actionId As Integer = 0
-        Dim myButtonAction As Boolean
+        Dim cancelDefault As Boolean
 
         Dim hotkeyKeystrokeEmail As String
         Dim hotkeyKeystrokeAttachments As String
         Dim hotkeyKeystrokeBoth As String
         Dim myHotkey As HookLibrary.KeyStroke
 
-        vCursor = m_engine.olApp
-        If TypeOf vCursor.ActiveWindow Is Microsoft.Office.Interop.Outlook.Explorer Then
-            thisOneExplorer = True
+        olApp = m_engine.olApp
+        If TypeOf olApp.ActiveWindow Is Microsoft.Office.Interop.Outlook.Explorer Then
+            isExplorer = True
         Else
-            thisOneExplorer = False
+            isExplorer = False
         End If
 
-        vCursor = Nothing
+        olApp = Nothing
 
-        Emailhotkey = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0")) <> 0
+        hotkeyEnabled = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0")) <> 0
 
 
-        If Emailhotkey Then
+        If hotkeyEnabled Then
             hotkeyKeystrokeEmail = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeEmail", "F8")
             myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystrokeEmail)
             If myHotkey.IsMatch(theHotkey) Then
                 'Print email
-                If thisOneExplorer Then
+                If isExplorer Then
                     actionId = m_printExplorerEmailButtonId
                 Else
                     actionId = m_printInspectorEmailButtonId
                 End If
             End If
         End If
-        Emailhotkey = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0")) <> 0
+        hotkeyEnabled = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0")) <> 0
 
-        If Emailhotkey Then
+        If hotkeyEnabled Then
             hotkeyKeystrokeAttachments = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
             myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystrokeAttachments)
             If myHotkey.IsMatch(theHotkey) Then
-                If thisOneExplorer Then
+                If isExplorer Then
                     actionId = m_printExplorerAttachmentsButtonId
                 Else
                     actionId = m_printInspectorAttachmentsButtonId
@@ -832,13 +832,13 @@ L0:
             End If
         End If
 
-        Emailhotkey = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0")) <> 0
+        hotkeyEnabled = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0")) <> 0
 
-        If Emailhotkey Then
+        If hotkeyEnabled Then
             hotkeyKeystrokeBoth = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
             myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystrokeBoth)
             If myHotkey.IsMatch(theHotkey) Then
-                If thisOneExplorer Then
+                If isExplorer Then
                     actionId = m_printExplorerBothButtonId
                 Else
                     actionId = m_printInspectorBothButtonId
@@ -847,9 +847,8 @@ L0:
         End If
 
         If actionId > 0 Then
-            ' myButtonAction only fills the ByRef cancel parameter; its value is not read
-            ' afterwards.
-            Call YSButtonAction(actionId, myButtonAction)
+            ' YSButtonAction only fills the ByRef cancelDefault; its value is not read afterwards.
+            Call YSButtonAction(actionId, cancelDefault)
         End If
 
         Exit Function
@@ -886,10 +885,10 @@ L0:
 
         On Error GoTo L0
 
-        Dim x As Integer
-        Dim y As String
-        Dim z As Integer
-        Dim BTG As Integer = 2
+        Dim previousValue As Integer
+        Dim versionPrefix As String
+        Dim result As Integer
+        Dim lineNumber As Integer = 2
 
         WriteToLog("AdjustRegistryKey", "Adjusting registry value to new value: " & CStr(newValue))
         'Some folks had trouble getting this to work.  The only reason would be the error curse and I changed
@@ -899,32 +898,32 @@ L0:
         ' first two. Example: a Version beginning "15." gives
         ' Software\Microsoft\Office\15.0\Outlook\Printing.
         If Left(m_engine.olApp.Version, 1) = "9" Then
-            BTG = 4
-            z = myReg.OpenKey("Software\Microsoft\Office\9.0\Outlook\Printing", Microsoft.Win32.RegistryHive.CurrentUser, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            lineNumber = 4
+            result = myReg.OpenKey("Software\Microsoft\Office\9.0\Outlook\Printing", Microsoft.Win32.RegistryHive.CurrentUser, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         Else
-            BTG = 6
-            y = Left(m_engine.olApp.Version, 2)
-            z = myReg.OpenKey("Software\Microsoft\Office\" & y & ".0\Outlook\Printing", Microsoft.Win32.RegistryHive.CurrentUser, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
+            lineNumber = 6
+            versionPrefix = Left(m_engine.olApp.Version, 2)
+            result = myReg.OpenKey("Software\Microsoft\Office\" & versionPrefix & ".0\Outlook\Printing", Microsoft.Win32.RegistryHive.CurrentUser, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         End If
 
-        ' Only a result of 0 from OpenKey leads to the read and the write; otherwise x stays 0 and
-        ' nothing is written.
-        If z = 0 Then
-            BTG = 8
-            x = myReg.GetLong("Print Attachments", 0)
-            WriteToLog("AdjustRegistryKey", "Previous value: " & CStr(x))
-            BTG = 10
-            z = myReg.PutLong("Print Attachments", newValue)
+        ' Only a result of 0 from OpenKey leads to the read and the write; otherwise previousValue
+        ' stays 0 and nothing is written.
+        If result = 0 Then
+            lineNumber = 8
+            previousValue = myReg.GetLong("Print Attachments", 0)
+            WriteToLog("AdjustRegistryKey", "Previous value: " & CStr(previousValue))
+            lineNumber = 10
+            result = myReg.PutLong("Print Attachments", newValue)
         End If
 
-        BTG = 12
+        lineNumber = 12
         myReg.CloseKey()
         myReg = Nothing
 
-        Return x
+        Return previousValue
 
 L0:         'Error code here.
-        YSUtil_MsgBox("Error occurred at line " & CStr(BTG) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.AdjustRegistryKey")
+        YSUtil_MsgBox("Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.AdjustRegistryKey")
         Err.Clear()
     End Function
 #Region " Button State Handling "
@@ -1033,11 +1032,11 @@ L0:
     ''' F9 for attachments, F7 for both, matching the defaults read elsewhere.
     ''' </summary>
     Private Sub EnsureSettings()
-        Dim currentTempPath As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintStyle", "Not Found")
-        If currentTempPath = "Not Found" Then
+        Dim printStyle As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintStyle", "Not Found")
+        If printStyle = "Not Found" Then
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "PrintStyle", "BuiltIn")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "ClipToAndCC", "0")
-            currentTempPath = YSUtil_GetTempFolderPath()
+            Dim currentTempPath As String = YSUtil_GetTempFolderPath()
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "TempPath", currentTempPath)
             'Email
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0")
@@ -1146,9 +1145,9 @@ L0:
 
         Dim vReturn As Boolean
         Dim msgClass As String
-        Dim buttonTooltip As String
+        Dim logName As String
         Dim olPA As Microsoft.Office.Interop.Outlook.PropertyAccessor
-        Dim oTag As Long
+        Dim securityFlags As Long
 
         ' MessageClass is read late-bound, so olEmail may be an Outlook or an RDO object. An
         ' object without this property goes to the error path and returns False.
@@ -1173,36 +1172,36 @@ L0:
                 'This is an alternate way to access the message flags as the standard way of accessing the MessageFlags
                 'property fails to return the correct value
                 olPA = CType(olEmail.PropertyAccessor, Microsoft.Office.Interop.Outlook.PropertyAccessor)
-                oTag = CLng(olPA.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x6E010003"))
-                buttonTooltip = "IsItSigned"
+                securityFlags = CLng(olPA.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x6E010003"))
+                logName = "IsItSigned"
 
-                WriteToLog(buttonTooltip, "Original flag value is: " & CStr(oTag))
+                WriteToLog(logName, "Original flag value is: " & CStr(securityFlags))
 
-                If (oTag And 1) <> 0 Then
-                    WriteToLog(buttonTooltip, "Encrypted: True")
+                If (securityFlags And 1) <> 0 Then
+                    WriteToLog(logName, "Encrypted: True")
                 End If
-                If (oTag And 2) <> 0 Then
-                    WriteToLog(buttonTooltip, "Signed: True")
+                If (securityFlags And 2) <> 0 Then
+                    WriteToLog(logName, "Signed: True")
                     vReturn = True
                 Else
-                    WriteToLog(buttonTooltip, "Signed: False")
+                    WriteToLog(logName, "Signed: False")
                     vReturn = False
                 End If
             End If
         ElseIf OutlookTypeName(olEmail).StartsWith("RDO") Then
             ' For RDO objects the same flag is read through Fields instead of a PropertyAccessor.
-            oTag = olEmail.Fields("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
-            buttonTooltip = "IsItSignedRDO"
-            WriteToLog(buttonTooltip, "Original flag value is: " & CStr(oTag))
+            securityFlags = olEmail.Fields("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
+            logName = "IsItSignedRDO"
+            WriteToLog(logName, "Original flag value is: " & CStr(securityFlags))
 
-            If (oTag And 1) <> 0 Then
-                WriteToLog(buttonTooltip, "Encrypted: True")
+            If (securityFlags And 1) <> 0 Then
+                WriteToLog(logName, "Encrypted: True")
             End If
-            If (oTag And 2) <> 0 Then
-                WriteToLog(buttonTooltip, "Signed: True")
+            If (securityFlags And 2) <> 0 Then
+                WriteToLog(logName, "Signed: True")
                 vReturn = True
             Else
-                WriteToLog(buttonTooltip, "Signed: False")
+                WriteToLog(logName, "Signed: False")
                 vReturn = False
             End If
         End If
@@ -1232,7 +1231,7 @@ L0:
     Private Function FetchMailboxOwnerName(ByVal myRDOMail As Redemption.RDOMail) As String
 
         On Error GoTo L0
-        Dim BTG As Integer = 4
+        Dim lineNumber As Integer = 4
         Dim mailboxOwnerName As String
         Dim theStore As Redemption.RDOStore
         Dim exchStore As Redemption.RDOExchangeMailboxStore
@@ -1247,17 +1246,17 @@ L0:
         'myRDOMail.SenderName causes the name of the mailbox owner to be returned instead
         'of the name of the current user.  That is incorrect
 
-        BTG = 6
+        lineNumber = 6
         theStore = myRDOMail.Store
         If theStore.StoreKind = Redemption.TxStoreKind.skDelegateExchangeMailbox Then
-            BTG = 8
+            lineNumber = 8
             exchStore = CType(CObj(theStore), Redemption.RDOExchangeMailboxStore)
             rdoAddressEntry = exchStore.Owner
             mailboxOwnerName = rdoAddressEntry.Name
             rdoAddressEntry = Nothing
             exchStore = Nothing
         Else
-            BTG = 10
+            lineNumber = 10
             rdoAddressEntry = m_rdoSession.CurrentUser
             mailboxOwnerName = rdoAddressEntry.Name
             rdoAddressEntry = Nothing
@@ -1269,8 +1268,8 @@ L0:
 
         Return (mailboxOwnerName)
 
-L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & CStr(BTG) & ".  Reason: " & Err.Description)
-        YSUtil_MsgBox("Error occurred at line " & CStr(BTG) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.FetchMailboxOwnerName")
+L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description)
+        YSUtil_MsgBox("Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.FetchMailboxOwnerName")
     End Function
 
     ''' <summary>
@@ -1400,7 +1399,7 @@ L0:
 
         On Error GoTo L0
 
-        Dim BTG As Integer = 2
+        Dim lineNumber As Integer = 2
         Dim isOutlook As Boolean
         Dim olApp As Microsoft.Office.Interop.Outlook.Application
         Dim myRDOMail As Redemption.RDOMail
@@ -1411,12 +1410,12 @@ L0:
 
         FetchRDOMail = Nothing
         myRDOMail = Nothing
-        BTG = 4
+        lineNumber = 4
         WriteToLog("ProcessItem", "Entering with subject '" & olItem.Subject & "' and type '" & OutlookTypeName(olItem) & "'")
 
-        BTG = 6
+        lineNumber = 6
         If MyAllowedMessageClass(olItem.MessageClass) Then
-            BTG = 8
+            lineNumber = 8
             isOutlook = True
             olApp = m_engine.olApp
             outlookVersion = olApp.Version
@@ -1433,7 +1432,7 @@ L0:
             If olItem.Saved Then
                 isOutlook = False
             End If
-            BTG = 10
+            lineNumber = 10
 
             'NOTE:  The following line of code can trigger
             '   -	A UI prompt (if Outlook is prompting here)
@@ -1447,20 +1446,20 @@ L0:
                 WriteToLog("ProcessItem", "Calling Save on " & OutlookTypeName(olItem) & " with subject '" & olItem.Subject & "'")
             End If
 
-            BTG = 500
+            lineNumber = 500
             Encrypted = IsItSignedOrEncrypted(olItem)
             myRDOMail = CType(m_rdoSession.GetRDOObjectFromOutlookObject(olItem, Encrypted), Redemption.RDOMail)
 
             If Encrypted Then
-                BTG = 502
+                lineNumber = 502
                 encryptedRDOItem = CType(myRDOMail, Redemption.RDOEncryptedMessage)
 
-                BTG = 504
+                lineNumber = 504
                 myRDOMail = Nothing
                 myRDOMail = encryptedRDOItem.GetDecryptedMessage()
             End If
 
-            BTG = 20
+            lineNumber = 20
             WriteToLog("FetchRDOMail", "Number of RDO attachments: " & CStr(myRDOMail.Attachments.Count))
             WriteToLog("FetchRDOMail", "Number of Outlook attachments: " & CStr(olItem.Attachments.Count))
             ' A differing attachment count drops the RDO object, and the item is reopened by
@@ -1469,14 +1468,14 @@ L0:
                 myRDOMail = Nothing
             End If
 
-            BTG = 22
+            lineNumber = 22
 
             If myRDOMail Is Nothing Then
                 Dim iid As String
                 iid = CStr(olItem.EntryID)
                 myRDOMail = m_rdoSession.GetMessageFromID(iid)
                 If myRDOMail Is Nothing Then
-                    BTG = 24
+                    lineNumber = 24
                     myRDOMail = FindInDrafts(m_rdoSession, olItem.Subject)
                 End If
                 ' Clears any error raised by the lookups above so it is not reported later.
@@ -1496,7 +1495,7 @@ L0:
 
         Exit Function
 L0:
-        YSUtil_MsgBox("Error occurred at line " & CStr(BTG) & " Reason: " & Err.Description, MsgBoxStyle.OkOnly, "PrintOnDemand.FetchRDOMail")
+        YSUtil_MsgBox("Error occurred at line " & CStr(lineNumber) & " Reason: " & Err.Description, MsgBoxStyle.OkOnly, "PrintOnDemand.FetchRDOMail")
 
 
     End Function
