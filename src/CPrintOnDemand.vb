@@ -9,12 +9,6 @@ Imports System.Threading
 
     Private Const m_addInId As Integer = 22
 
-    ''' <summary>
-    ''' Holds the latest print. Print replaces it on each call and hands it to DoWork on a worker
-    ''' thread of its own.
-    ''' </summary>
-    Private WithEvents _ProcessPrint As PrintOnDemandShared.CPrintItem
-
     Private Const SEE_MASK_INVOKEIDLIST As Integer = 12
     Private Const SEE_MASK_NOCLOSEPROCESS As Integer = 64
     Private Const SEE_MASK_FLAG_DDEWAIT As Integer = 256
@@ -221,26 +215,26 @@ L0:
         If theMessage = "RefreshEmailHotkey" Then
             oldHotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "OldHotkeyKeystrokeEmail", "F8")
             myHotkey = YSUtil_ConvertToHotkey(oldHotkeyKeystroke)
-            m_engine.YSRemoveHotkey(CObj(Me), myHotkey)
+            m_engine.YSRemoveHotkey(Me, myHotkey)
 
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0"))
             If enabledState Then
                 hotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeEmail", "F8")
                 myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystroke)
-                m_engine.YSAddHotkey(CObj(Me), myHotkey)
+                m_engine.YSAddHotkey(Me, myHotkey)
             End If
 
         ElseIf theMessage = "RefreshEmailButton" Then
-            m_engine.YSRemoveButtonExplorer(CObj(Me), m_explorerEmailToolTip)
-            m_engine.YSRemoveButtonInspector(CObj(Me), m_inspectorEmailToolTip)
+            m_engine.YSRemoveButtonExplorer(Me, m_explorerEmailToolTip)
+            m_engine.YSRemoveButtonInspector(Me, m_inspectorEmailToolTip)
             activeExplorer = m_engine.olApp.ActiveExplorer()
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
             If enabledState Then
-                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerEmailButtonId, 160, m_explorerEmailToolTip, True, activeExplorer, m_inspectorEmailFilename, m_inspectorEmailToolTip)
+                m_engine.YSAddButtonExplorer(Me, m_printExplorerEmailButtonId, 160, m_explorerEmailToolTip, True, activeExplorer, m_inspectorEmailFilename, m_inspectorEmailToolTip)
             End If
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
             If enabledState Then
-                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, activeExplorer, m_inspectorAttachmentsFilename, m_explorerAttachmentsToolTip)
+                m_engine.YSAddButtonExplorer(Me, m_printExplorerAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, activeExplorer, m_inspectorAttachmentsFilename, m_explorerAttachmentsToolTip)
                 FolderSwitch(activeExplorer)
             End If
             activeExplorer = Nothing
@@ -248,42 +242,42 @@ L0:
         ElseIf theMessage = "RefreshAttachmentsHotkey" Then
             oldHotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "OldHotkeyKeystrokeAttachments", "F9")
             myHotkey = YSUtil_ConvertToHotkey(oldHotkeyKeystroke)
-            m_engine.YSRemoveHotkey(CObj(Me), myHotkey)
+            m_engine.YSRemoveHotkey(Me, myHotkey)
 
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
             If enabledState Then
                 hotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
                 myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystroke)
-                m_engine.YSAddHotkey(CObj(Me), myHotkey)
+                m_engine.YSAddHotkey(Me, myHotkey)
             End If
         ElseIf theMessage = "RefreshAttachmentsButton" Then
-            m_engine.YSRemoveButtonExplorer(CObj(Me), m_explorerAttachmentsToolTip)
-            m_engine.YSRemoveButtonInspector(CObj(Me), m_inspectorAttachmentsToolTip)
+            m_engine.YSRemoveButtonExplorer(Me, m_explorerAttachmentsToolTip)
+            m_engine.YSRemoveButtonInspector(Me, m_inspectorAttachmentsToolTip)
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
             If enabledState Then
                 activeExplorer = m_engine.olApp.ActiveExplorer()
-                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, activeExplorer, m_inspectorAttachmentsFilename, m_explorerAttachmentsToolTip)
+                m_engine.YSAddButtonExplorer(Me, m_printExplorerAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, activeExplorer, m_inspectorAttachmentsFilename, m_explorerAttachmentsToolTip)
                 FolderSwitch(activeExplorer)
                 activeExplorer = Nothing
             End If
         ElseIf theMessage = "RefreshBothHotkey" Then
             oldHotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "OldHotkeyKeystrokeBoth", "F7")
             myHotkey = YSUtil_ConvertToHotkey(oldHotkeyKeystroke)
-            m_engine.YSRemoveHotkey(CObj(Me), myHotkey)
+            m_engine.YSRemoveHotkey(Me, myHotkey)
 
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
             If enabledState Then
                 hotkeyKeystroke = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
                 myHotkey = YSUtil_ConvertToHotkey(hotkeyKeystroke)
-                m_engine.YSAddHotkey(CObj(Me), myHotkey)
+                m_engine.YSAddHotkey(Me, myHotkey)
             End If
         ElseIf theMessage = "RefreshBothButton" Then
-            m_engine.YSRemoveButtonExplorer(CObj(Me), m_explorerBothToolTip)
-            m_engine.YSRemoveButtonInspector(CObj(Me), m_explorerBothToolTip)
+            m_engine.YSRemoveButtonExplorer(Me, m_explorerBothToolTip)
+            m_engine.YSRemoveButtonInspector(Me, m_explorerBothToolTip)
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
             If enabledState Then
                 activeExplorer = m_engine.olApp.ActiveExplorer()
-                m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerBothButtonId, 159, m_explorerBothToolTip, False, activeExplorer, m_inspectorBothFilename, m_inspectorBothToolTip)
+                m_engine.YSAddButtonExplorer(Me, m_printExplorerBothButtonId, 159, m_explorerBothToolTip, False, activeExplorer, m_inspectorBothFilename, m_inspectorBothToolTip)
                 FolderSwitch(activeExplorer)
                 activeExplorer = Nothing
             End If
@@ -331,43 +325,43 @@ L0:
         ' defaults written.
         EnsureSettings()
 
-        m_engine.YSSubscribeToItemEvent(CObj(Me), EventSelectors.EventSelectorType.OutlookExplorerCurrentFolderChange, "", "")
+        m_engine.YSSubscribeToItemEvent(Me, EventSelectors.EventSelectorType.OutlookExplorerCurrentFolderChange, "", "")
 
         enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
         If enabledState Then
             buttonTooltip = GetButtonTitleByExplorer(explorer)
-            m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerEmailButtonId, 160, m_explorerEmailToolTip, True, explorer, m_inspectorEmailFilename, buttonTooltip)
+            m_engine.YSAddButtonExplorer(Me, m_printExplorerEmailButtonId, 160, m_explorerEmailToolTip, True, explorer, m_inspectorEmailFilename, buttonTooltip)
         End If
 
         enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
         If enabledState Then
             buttonTooltip = "Print Attachments"
-            m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerAttachmentsButtonId, 159, m_explorerAttachmentsToolTip, False, explorer, m_inspectorAttachmentsFilename, buttonTooltip)
+            m_engine.YSAddButtonExplorer(Me, m_printExplorerAttachmentsButtonId, 159, m_explorerAttachmentsToolTip, False, explorer, m_inspectorAttachmentsFilename, buttonTooltip)
         End If
 
         enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
         If enabledState Then
             buttonTooltip = "Print Both"
-            m_engine.YSAddButtonExplorer(CObj(Me), m_printExplorerBothButtonId, 159, m_explorerBothToolTip, False, explorer, m_inspectorBothFilename, buttonTooltip)
+            m_engine.YSAddButtonExplorer(Me, m_printExplorerBothButtonId, 159, m_explorerBothToolTip, False, explorer, m_inspectorBothFilename, buttonTooltip)
         End If
         enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0"))
         If enabledState Then
             Dim theHotkey As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeEmail", "F8")
             myHotkey = YSUtil_ConvertToHotkey(theHotkey)
-            m_engine.YSAddHotkey(CObj(Me), myHotkey)
+            m_engine.YSAddHotkey(Me, myHotkey)
         End If
 
         enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
         If enabledState Then
             Dim theHotkey As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
             myHotkey = YSUtil_ConvertToHotkey(theHotkey)
-            m_engine.YSAddHotkey(CObj(Me), myHotkey)
+            m_engine.YSAddHotkey(Me, myHotkey)
         End If
         enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
         If enabledState Then
             Dim theHotkey As String = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
             myHotkey = YSUtil_ConvertToHotkey(theHotkey)
-            m_engine.YSAddHotkey(CObj(Me), myHotkey)
+            m_engine.YSAddHotkey(Me, myHotkey)
         End If
 
         Call FolderSwitch(explorer)
@@ -414,19 +408,19 @@ L0:
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1"))
             If enabledState Then
                 buttonTooltip = GetButtonTitleByInspector(inspector)
-                m_engine.YSAddButtonInspector(CObj(Me), m_printInspectorEmailButtonId, 160, m_inspectorEmailToolTip, True, inspector, m_inspectorEmailFilename, buttonTooltip)
+                m_engine.YSAddButtonInspector(Me, m_printInspectorEmailButtonId, 160, m_inspectorEmailToolTip, True, inspector, m_inspectorEmailFilename, buttonTooltip)
             End If
 
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1"))
             If enabledState Then
                 buttonTooltip = "Print Attachments"
-                m_engine.YSAddButtonInspector(CObj(Me), m_printInspectorAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, inspector, m_inspectorAttachmentsFilename, buttonTooltip)
+                m_engine.YSAddButtonInspector(Me, m_printInspectorAttachmentsButtonId, 159, m_inspectorAttachmentsToolTip, False, inspector, m_inspectorAttachmentsFilename, buttonTooltip)
             End If
 
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1"))
             If enabledState Then
                 buttonTooltip = "Print Both"
-                m_engine.YSAddButtonInspector(CObj(Me), m_printInspectorBothButtonId, 159, m_inspectorBothToolTip, False, inspector, m_inspectorBothFilename, buttonTooltip)
+                m_engine.YSAddButtonInspector(Me, m_printInspectorBothButtonId, 159, m_inspectorBothToolTip, False, inspector, m_inspectorBothFilename, buttonTooltip)
             End If
 
             'Now set the hotkeys 
@@ -434,7 +428,7 @@ L0:
             If enabledState Then
                 theHotkey = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeEmail", "F8")
                 myHotkey = YSUtil_ConvertToHotkey(theHotkey)
-                m_engine.YSAddHotkey(CObj(Me), myHotkey)
+                m_engine.YSAddHotkey(Me, myHotkey)
             End If
 
             'Now set the menu options
@@ -442,27 +436,27 @@ L0:
 
             ' Menu entries are added whether or not a hotkey is enabled; each shows its own
             ' action's keystroke, or none when that hotkey is disabled.
-            m_engine.YSAddMenuInspector(CObj(Me), m_printInspectorEmailButtonId, 160, m_inspectorEmailToolTip, "&Actions", inspector, theHotkey, m_inspectorEmailFilename, buttonTooltip)
+            m_engine.YSAddMenuInspector(Me, m_printInspectorEmailButtonId, 160, m_inspectorEmailToolTip, "&Actions", inspector, theHotkey, m_inspectorEmailFilename, buttonTooltip)
 
             theHotkey = ""
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0"))
             If enabledState Then
                 theHotkey = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeAttachments", "F9")
                 myHotkey = YSUtil_ConvertToHotkey(theHotkey)
-                m_engine.YSAddHotkey(CObj(Me), myHotkey)
+                m_engine.YSAddHotkey(Me, myHotkey)
             End If
 
-            m_engine.YSAddMenuInspector(CObj(Me), m_printInspectorAttachmentsButtonId, 160, m_inspectorAttachmentsToolTip, "&Actions", inspector, theHotkey, m_inspectorAttachmentsFilename, m_inspectorAttachmentsToolTip)
+            m_engine.YSAddMenuInspector(Me, m_printInspectorAttachmentsButtonId, 160, m_inspectorAttachmentsToolTip, "&Actions", inspector, theHotkey, m_inspectorAttachmentsFilename, m_inspectorAttachmentsToolTip)
 
             theHotkey = ""
             enabledState = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0"))
             If enabledState Then
                 theHotkey = GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotkeyKeystrokeBoth", "F7")
                 myHotkey = YSUtil_ConvertToHotkey(theHotkey)
-                m_engine.YSAddHotkey(CObj(Me), myHotkey)
+                m_engine.YSAddHotkey(Me, myHotkey)
             End If
 
-            m_engine.YSAddMenuInspector(CObj(Me), m_printInspectorBothButtonId, 160, m_inspectorBothToolTip, "&Actions", inspector, theHotkey, m_inspectorBothFilename, m_inspectorBothToolTip)
+            m_engine.YSAddMenuInspector(Me, m_printInspectorBothButtonId, 160, m_inspectorBothToolTip, "&Actions", inspector, theHotkey, m_inspectorBothFilename, m_inspectorBothToolTip)
 
         End If
 
@@ -501,8 +495,6 @@ L0:
 
         On Error GoTo L0
 
-        Dim myQueue As New PrintOnDemandShared.CPrintItem
-
         Select Case buttonId
             Case m_printExplorerEmailButtonId
 
@@ -511,7 +503,7 @@ L0:
                 tRegistryChanged = AdjustRegistryKey(0)
                 selectedItemsCount = m_engine.olApp.ActiveExplorer.Selection.Count
 
-                WriteToLog("YSButtonAction", "Explorer Selection Count: " & CStr(selectedItemsCount))
+                WriteToLog("YSButtonAction", "Explorer Selection Count: " & selectedItemsCount)
                 olSelection = m_engine.olApp.ActiveExplorer.Selection
                 If selectedItemsCount > 0 Then
                     ' Runs from the last selected item to the first; the Attachments case runs
@@ -543,7 +535,7 @@ L0:
                             ' default "1" marks printed items read. Only successful prints are
                             ' marked, and Save is called on the Outlook item, not on the RDO copy.
                             Dim markAsReadWanted As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "MarkAsReadWanted", "1"))
-                            WriteToLog("Print On Demand", "MarkAsReadWanted:  " & CStr(markAsReadWanted))
+                            WriteToLog("Print On Demand", "MarkAsReadWanted:  " & markAsReadWanted)
                             If markAsReadWanted Then
                                 WriteToLog("Print On Demand", "Setting email to 'Read'")
                                 ItemToProcess.UnRead = False
@@ -557,7 +549,7 @@ L0:
                 Else
                     ' Shown when nothing is selected; the text is the help string stored under 36
                     ' in the language strings.
-                    MsgBox(YSUtil_GetHelpForControl(m_langStrings, CStr(36)), MsgBoxStyle.MsgBoxSetForeground, "Print On Demand")
+                    MsgBox(YSUtil_GetHelpForControl(m_langStrings, "36"), MsgBoxStyle.MsgBoxSetForeground, "Print On Demand")
                 End If
                 ' Restores the value saved above, even when nothing was selected; L0 restores it
                 ' after an error.
@@ -586,7 +578,7 @@ L0:
 
                         If success Then
                             Dim markAsReadWanted As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "MarkAsReadWanted", "1"))
-                            WriteToLog("Print On Demand", "MarkAsReadWanted:  " & CStr(markAsReadWanted))
+                            WriteToLog("Print On Demand", "MarkAsReadWanted:  " & markAsReadWanted)
                             If markAsReadWanted Then
                                 WriteToLog("Print On Demand", "Setting email to 'Read'")
                                 ItemToProcess.UnRead = False
@@ -598,7 +590,7 @@ L0:
                     Next i
                     olSelection = Nothing
                 Else
-                    MsgBox(YSUtil_GetHelpForControl(m_langStrings, CStr(36)), MsgBoxStyle.MsgBoxSetForeground, "Print On Demand")
+                    MsgBox(YSUtil_GetHelpForControl(m_langStrings, "36"), MsgBoxStyle.MsgBoxSetForeground, "Print On Demand")
                 End If
 
             Case m_printExplorerBothButtonId
@@ -607,7 +599,7 @@ L0:
                 ' this value.
                 tRegistryChanged = AdjustRegistryKey(0)
                 selectedItemsCount = m_engine.olApp.ActiveExplorer.Selection.Count
-                WriteToLog("YSButtonAction", "Explorer (button: Both) Selection Count: " & CStr(selectedItemsCount))
+                WriteToLog("YSButtonAction", "Explorer (button: Both) Selection Count: " & selectedItemsCount)
                 olSelection = m_engine.olApp.ActiveExplorer.Selection
                 If selectedItemsCount > 0 Then
                     For i = selectedItemsCount To 1 Step -1
@@ -641,7 +633,7 @@ L0:
                         success = Print(currentItemRDO, True, True)
                         If success Then
                             Dim markAsReadWanted As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "MarkAsReadWanted", "1"))
-                            WriteToLog("Print On Demand", "MarkAsReadWanted:  " & CStr(markAsReadWanted))
+                            WriteToLog("Print On Demand", "MarkAsReadWanted:  " & markAsReadWanted)
                             If markAsReadWanted Then
                                 WriteToLog("Print On Demand", "Setting email to 'Read'")
                                 ItemToProcess.UnRead = False
@@ -654,7 +646,7 @@ L0:
                     Next i
                     olSelection = Nothing
                 Else
-                    MsgBox(YSUtil_GetHelpForControl(m_langStrings, CStr(36)), MsgBoxStyle.MsgBoxSetForeground, "Print On Demand")
+                    MsgBox(YSUtil_GetHelpForControl(m_langStrings, "36"), MsgBoxStyle.MsgBoxSetForeground, "Print On Demand")
                 End If
 
                 Call AdjustRegistryKey(tRegistryChanged)
@@ -681,7 +673,7 @@ L0:
 
                 If success Then
                     Dim markAsReadWanted As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "MarkAsReadWanted", "1"))
-                    WriteToLog("Print On Demand", "MarkAsReadWanted:  " & CStr(markAsReadWanted))
+                    WriteToLog("Print On Demand", "MarkAsReadWanted:  " & markAsReadWanted)
                     If markAsReadWanted Then
                         WriteToLog("Print On Demand", "Setting email to 'Read'")
                         ItemToProcess.UnRead = False
@@ -708,7 +700,7 @@ L0:
 
                 If success Then
                     Dim markAsReadWanted As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "MarkAsReadWanted", "1"))
-                    WriteToLog("Print On Demand", "MarkAsReadWanted:  " & CStr(markAsReadWanted))
+                    WriteToLog("Print On Demand", "MarkAsReadWanted:  " & markAsReadWanted)
                     If markAsReadWanted Then
                         WriteToLog("Print On Demand", "Setting email to 'Read'")
                         ItemToProcess.UnRead = False
@@ -735,7 +727,7 @@ L0:
 
                 If success Then
                     Dim markAsReadWanted As Integer = CInt(GetSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "MarkAsReadWanted", "1"))
-                    WriteToLog("Print On Demand", "MarkAsReadWanted:  " & CStr(markAsReadWanted))
+                    WriteToLog("Print On Demand", "MarkAsReadWanted:  " & markAsReadWanted)
 
                     If markAsReadWanted Then
                         WriteToLog("Print On Demand", "Setting email to 'Read'")
@@ -752,14 +744,10 @@ L0:
         ItemToProcess = Nothing
 
 
-        myQueue.Dispose()
-        myQueue = Nothing
-
-
         Exit Function
 L0:
-        WriteToLog("YSButtonAction", "Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description)
-        YSUtil_MsgBox("Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.YSButtonAction")
+        WriteToLog("YSButtonAction", "Error occurred at line " & lineNumber & ".  Reason: " & Err.Description)
+        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.YSButtonAction")
         If buttonId = m_printExplorerEmailButtonId Or buttonId = m_printExplorerBothButtonId Or buttonId = m_printInspectorEmailButtonId Then Call AdjustRegistryKey(tRegistryChanged)
 
     End Function
@@ -854,7 +842,7 @@ L0:
         Exit Function
 
 L0:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "PrintOnDemand.HotkeyAction")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, "PrintOnDemand.HotkeyAction")
 
     End Function
 #End Region
@@ -890,7 +878,7 @@ L0:
         Dim result As Integer
         Dim lineNumber As Integer = 2
 
-        WriteToLog("AdjustRegistryKey", "Adjusting registry value to new value: " & CStr(newValue))
+        WriteToLog("AdjustRegistryKey", "Adjusting registry value to new value: " & newValue)
         'Some folks had trouble getting this to work.  The only reason would be the error curse and I changed
         'it so the code doesn't throw an error if it fails.
         Dim myReg As New ElnetoShared.CRegistry
@@ -911,7 +899,7 @@ L0:
         If result = 0 Then
             lineNumber = 8
             previousValue = myReg.GetLong("Print Attachments", 0)
-            WriteToLog("AdjustRegistryKey", "Previous value: " & CStr(previousValue))
+            WriteToLog("AdjustRegistryKey", "Previous value: " & previousValue)
             lineNumber = 10
             result = myReg.PutLong("Print Attachments", newValue)
         End If
@@ -923,7 +911,7 @@ L0:
         Return previousValue
 
 L0:         'Error code here.
-        YSUtil_MsgBox("Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.AdjustRegistryKey")
+        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.AdjustRegistryKey")
         Err.Clear()
     End Function
 #Region " Button State Handling "
@@ -1041,21 +1029,21 @@ L0:
             'Email
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailHotkey", "0")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyEmailMods", "0")
-            SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyEmailValue", CStr(119))
+            SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyEmailValue", "119")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyEmailDisplay", "F8 key")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintEmailButton", "1")
 
             'Attachments
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsHotkey", "0")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyAttachmentsMods", "0")
-            SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyAttachmentsValue", CStr(120))
+            SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyAttachmentsValue", "120")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyAttachmentsDisplay", "F9 key")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintAttachmentsButton", "1")
 
             'Both
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothHotkey", "0")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyBothMods", "0")
-            SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyBothValue", CStr(118))
+            SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyBothValue", "118")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "HotKeyBothDisplay", "F7 key")
             SaveSetting(YSUtil_GetAppTitle(), "PrintOnDemand", "EnablePrintBothButton", "1")
         End If
@@ -1165,7 +1153,7 @@ L0:
             vReturn = False
         End If
 
-        WriteToLog("SignedOrEncrypted", "MessageClass: " & CStr(msgClass) & "; Signed: " & CStr(vReturn))
+        WriteToLog("SignedOrEncrypted", "MessageClass: " & msgClass & "; Signed: " & vReturn)
         'Now decide if the email was signed.
         If OutlookTypeName(olEmail) = "MailItem" Or OutlookTypeName(olEmail) = "PostItem" Then
             If Not vReturn Then
@@ -1175,7 +1163,7 @@ L0:
                 securityFlags = CLng(olPA.GetProperty("http://schemas.microsoft.com/mapi/proptag/0x6E010003"))
                 logName = "IsItSigned"
 
-                WriteToLog(logName, "Original flag value is: " & CStr(securityFlags))
+                WriteToLog(logName, "Original flag value is: " & securityFlags)
 
                 If (securityFlags And 1) <> 0 Then
                     WriteToLog(logName, "Encrypted: True")
@@ -1192,7 +1180,7 @@ L0:
             ' For RDO objects the same flag is read through Fields instead of a PropertyAccessor.
             securityFlags = olEmail.Fields("http://schemas.microsoft.com/mapi/proptag/0x6E010003")
             logName = "IsItSignedRDO"
-            WriteToLog(logName, "Original flag value is: " & CStr(securityFlags))
+            WriteToLog(logName, "Original flag value is: " & securityFlags)
 
             If (securityFlags And 1) <> 0 Then
                 WriteToLog(logName, "Encrypted: True")
@@ -1250,7 +1238,7 @@ L0:
         theStore = myRDOMail.Store
         If theStore.StoreKind = Redemption.TxStoreKind.skDelegateExchangeMailbox Then
             lineNumber = 8
-            exchStore = CType(CObj(theStore), Redemption.RDOExchangeMailboxStore)
+            exchStore = CType(theStore, Redemption.RDOExchangeMailboxStore)
             rdoAddressEntry = exchStore.Owner
             mailboxOwnerName = rdoAddressEntry.Name
             rdoAddressEntry = Nothing
@@ -1268,8 +1256,8 @@ L0:
 
         Return (mailboxOwnerName)
 
-L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description)
-        YSUtil_MsgBox("Error occurred at line " & CStr(lineNumber) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.FetchMailboxOwnerName")
+L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & lineNumber & ".  Reason: " & Err.Description)
+        YSUtil_MsgBox("Error occurred at line " & lineNumber & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "PrintOnDemand.FetchMailboxOwnerName")
     End Function
 
     ''' <summary>
@@ -1342,16 +1330,15 @@ L0: WriteToLog("FetchMailboxOwnerName", "Error occurred at line " & CStr(lineNum
             currentOptions.WhatToPrintAttachmentsWanted = WhatToPrintAttachmentsWanted
 
             'The options are setup, get the queue entry item
-            _ProcessPrint = New PrintOnDemandShared.CPrintItem()
+            myProcessPrint = New PrintOnDemandShared.CPrintItem()
 
-            _ProcessPrint.ProcessInfo.RdoSession = m_rdoSession
-            _ProcessPrint.ProcessInfo.Engine = m_engine
-            _ProcessPrint.ProcessInfo.olApp = m_engine.olApp
-            _ProcessPrint.ProcessInfo.RDOMail = myRDOMail
-            _ProcessPrint.ProcessInfo.LangStrings = m_langStrings
-            _ProcessPrint.ProcessInfo.TheOptions = currentOptions
-            _ProcessPrint.ProcessInfo.PrintFileName = ""
-            myProcessPrint = _ProcessPrint
+            myProcessPrint.ProcessInfo.RdoSession = m_rdoSession
+            myProcessPrint.ProcessInfo.Engine = m_engine
+            myProcessPrint.ProcessInfo.olApp = m_engine.olApp
+            myProcessPrint.ProcessInfo.RDOMail = myRDOMail
+            myProcessPrint.ProcessInfo.LangStrings = m_langStrings
+            myProcessPrint.ProcessInfo.TheOptions = currentOptions
+            myProcessPrint.ProcessInfo.PrintFileName = ""
 
             myThread = New System.Threading.Thread(AddressOf DoWork)
             myThread.Start(myProcessPrint)
@@ -1460,8 +1447,8 @@ L0:
             End If
 
             lineNumber = 20
-            WriteToLog("FetchRDOMail", "Number of RDO attachments: " & CStr(myRDOMail.Attachments.Count))
-            WriteToLog("FetchRDOMail", "Number of Outlook attachments: " & CStr(olItem.Attachments.Count))
+            WriteToLog("FetchRDOMail", "Number of RDO attachments: " & myRDOMail.Attachments.Count)
+            WriteToLog("FetchRDOMail", "Number of Outlook attachments: " & olItem.Attachments.Count)
             ' A differing attachment count drops the RDO object, and the item is reopened by
             ' EntryID. If that also fails, the Drafts item with the same subject is used.
             If olItem.Attachments.Count <> myRDOMail.Attachments.Count Then
@@ -1485,7 +1472,7 @@ L0:
                     FetchRDOMail = Nothing
                     Exit Function
                 Else
-                    WriteToLog("FetchRDOMail", "Redo Number of RDO attachments: " & CStr(myRDOMail.Attachments.Count))
+                    WriteToLog("FetchRDOMail", "Redo Number of RDO attachments: " & myRDOMail.Attachments.Count)
                 End If
             End If
             On Error GoTo L0
@@ -1495,7 +1482,7 @@ L0:
 
         Exit Function
 L0:
-        YSUtil_MsgBox("Error occurred at line " & CStr(lineNumber) & " Reason: " & Err.Description, MsgBoxStyle.OkOnly, "PrintOnDemand.FetchRDOMail")
+        YSUtil_MsgBox("Error occurred at line " & lineNumber & " Reason: " & Err.Description, MsgBoxStyle.OkOnly, "PrintOnDemand.FetchRDOMail")
 
 
     End Function

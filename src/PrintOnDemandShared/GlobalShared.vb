@@ -51,7 +51,7 @@ Public Module GlobalShared
             System.Threading.Thread.Sleep(100)
             ' OPEN_EXISTING makes a missing file fail too, so a missing file is waited on like a
             ' busy one.
-            iTempFile = CreateFile(strPath, GENERIC_READ, NO_SHARING, lpSecurityAttributes, OPEN_EXISTING, FILE_ATTRIBUTE_NORMAL, CInt(0))
+            iTempFile = CreateFile(strPath, GENERIC_READ, NO_SHARING, lpSecurityAttributes, OPEN_EXISTING, FILE_ATTRIBUTE_NORMAL, 0)
             If iTempFile = FILE_INVALID_HANDLE Then
                 ' Abs turns a backward clock step into positive elapsed time instead of a negative
                 ' count.
