@@ -589,7 +589,7 @@ PROC_ERR:
         WriteToLog("PrintItem", "Number Of Real Attachments: " & attachmentCnt)
         Dim fileName As String
         Dim pPrint As Boolean
-        Dim vbasAttachments As String
+        Dim allExceptions As String
         Dim noPrint As Boolean
         Dim printEverything As Boolean
         If attachmentCnt > 0 Then
@@ -613,17 +613,17 @@ PROC_ERR:
                     fileName = GetAttachmentFileName(fileName)
 
                     Dim fName As String = tempPath & fileName
-                    Dim osBreak As Integer
+                    Dim intLastDot As Integer
                     iStep = 34
-                    osBreak = InStrRev(fName, ".")
+                    intLastDot = InStrRev(fName, ".")
                     Dim fileExt As String
-                    fileExt = UCase(Mid(fName, osBreak + 1))
+                    fileExt = UCase(Mid(fName, intLastDot + 1))
                     pPrint = CheckPrintAttachmentsWanted(parentItem, fileExt)
-                    vbasAttachments = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "ExceptionsList", "")
-                    If vbasAttachments <> "" Then
-                        If CheckForExceptions(fileName, vbasAttachments) Then
+                    allExceptions = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "ExceptionsList", "")
+                    If allExceptions <> "" Then
+                        If CheckForExceptions(fileName, allExceptions) Then
                             pPrint = False
-                            WriteToLog("PrintItem", "Exception found for this attachment in " & vbasAttachments)
+                            WriteToLog("PrintItem", "Exception found for this attachment in " & allExceptions)
                         End If
                     End If
 
